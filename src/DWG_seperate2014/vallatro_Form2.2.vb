@@ -8,7 +8,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 
 
 Namespace DWG_seperate2014
-Public Class vallatro_Form2
+Partial Public Class vallatro_Form2
 
     ''' <summary>
     ''' Maindlg is shown again on both close and dispose, so it reappears however this form goes
