@@ -61,8 +61,12 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Get
         End Property
 
-        ''' <summary>Opens a drawing file and makes it the active drawing.</summary>
+        ''' <summary>
+        ''' Opens a drawing file and makes it the active drawing. Like AutoCAD's window while it opens a
+        ''' drawing, it handles the messages waiting meanwhile (a dialog's Stop button, say).
+        ''' </summary>
         Public Function Open(fileName As String, forReadOnly As Boolean) As Document
+            System.Windows.Forms.Application.DoEvents()
             Dim db = DrawingFile.Read(fileName)
             db.SetFile(fileName)
             Return Add(New Document(db, True))

@@ -59,9 +59,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub SetCurrentStyleSheet(plotSettings As PlotSettings, styleSheetName As String)
-            If Not PlottingServices.PlotConfigManager.ColorDependentPlotStyles.Cast(Of String)().Any(Function(s) s.EndsWith("\" & styleSheetName, StringComparison.OrdinalIgnoreCase)) Then
-                Throw New ArgumentException("eInvalidInput: no plot style " & styleSheetName)
-            End If
             plotSettings.StyleSheet = styleSheetName
         End Sub
 

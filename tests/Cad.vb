@@ -43,11 +43,17 @@ Friend Module Cad
     End Property
 
     Sub Ui(action As Action)
-        UiThread.Invoke(action)
+        Ui(Function()
+               action()
+               Return True
+           End Function)
     End Sub
 
+    ''' <summary>Runs f on the UI thread; a minute without an answer fails the test rather than hanging the run.</summary>
     Function Ui(Of T)(f As Func(Of T)) As T
-        Return DirectCast(UiThread.Invoke(f), T)
+        Dim result = UiThread.BeginInvoke(f)
+        If Not result.AsyncWaitHandle.WaitOne(60000) Then Throw New TimeoutException("The UI thread did not answer.")
+        Return DirectCast(UiThread.EndInvoke(result), T)
     End Function
 
     ''' <summary>Starts an action that shows a modal dialog, without waiting for it.</summary>
@@ -64,24 +70,31 @@ Friend Module Cad
         Throw New TimeoutException()
     End Sub
 
+    Private ReadOnly answered As New HashSet(Of Form)
+
     Private Sub AnswerDialogs(sender As Object, e As EventArgs)
-        For Each form In Application.OpenForms.Cast(Of Form)().ToList()
+        answered.RemoveWhere(Function(f) Not f.Visible)
+        For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso answered.Add(f)).ToList()
             Dim owner = form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(form)
+            Dim answer As String = Nothing
             If form.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)))
                 form.DialogResult = DialogResult.OK
-            ElseIf owner IsNot Nothing Then
-                Dim answer As String = Nothing
-                If Not Answers.TryDequeue(answer) Then
-                    form.DialogResult = DialogResult.Cancel
-                ElseIf TypeOf owner Is FolderBrowserDialog Then
-                    DirectCast(owner, FolderBrowserDialog).SelectedPath = answer
-                    form.DialogResult = DialogResult.OK
-                Else
-                    Dim name = GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    DirectCast(name.GetValue(owner), ComboBox).Text = answer
-                    form.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
-                End If
+            ElseIf owner Is Nothing Then
+                answered.Remove(form)
+            ElseIf Not Answers.TryDequeue(answer) Then
+                form.DialogResult = DialogResult.Cancel
+            ElseIf TypeOf owner Is FolderBrowserDialog Then
+                DirectCast(owner, FolderBrowserDialog).SelectedPath = answer
+                form.DialogResult = DialogResult.OK
+            Else
+                Dim name = GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance)
+                DirectCast(name.GetValue(owner), ComboBox).Text = answer
+                Dim open = form.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open")
+                form.BeginInvoke(Sub()
+                                     open.PerformClick()
+                                     answered.Remove(form)
+                                 End Sub)
             End If
         Next
     End Sub
@@ -121,8 +134,24 @@ Friend Module Cad
         Ui(Sub() CommandLine.Execute(name))
     End Sub
 
+    ''' <summary>Types SMPLOT and hands back the dialog it shows.</summary>
+    Function SmPlot() As DWG_seperate2014.vallatro_Form1
+        Command("SMPLOT")
+        Return Ui(Function() DirectCast(DWG_seperate2014.vallatro_seperate.Maindlg, DWG_seperate2014.vallatro_Form1))
+    End Function
+
+    Sub Click(button As Button)
+        Ui(Sub() button.PerformClick())
+    End Sub
+
     Function DocumentManager() As Acad.DocumentCollection
         Return Acad.Application.DocumentManager
+    End Function
+
+    ''' <summary>The drawing list of the dialog, a row each: number, file and status.</summary>
+    Function Rows(dialog As DWG_seperate2014.vallatro_Form1) As String()
+        Return Ui(Function() dialog.DataGridView1.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(
+                      Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) Convert.ToString(c.Value)))).ToArray())
     End Function
 
     ''' <summary>A new folder for one test.</summary>

@@ -1,0 +1,125 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.PlottingServices
+Imports DWG_seperate2014
+Imports Xunit
+
+''' <summary>The commands typed at the stand-in's command line, and the public plot call.</summary>
+Public Class CommandTests
+    Private ReadOnly folder As String = Cad.NewFolder()
+
+    ''' <summary>Two A3 frames with a line in each, and a line beside them on no frame.</summary>
+    Private Function TwoFrames(name As String) As String
+        Return Cad.Drawing(Path.Combine(folder, name), "LAYOUT|Model|0", Cad.Frame(0, 0, 420, 297), "LINE|DETAIL|256|40,60|380,250",
+                           Cad.Frame(500, 0, 920, 297), "LINE|DETAIL|256|560,100|860,100", "LINE|DETAIL|256|1000,0|1100,100")
+    End Function
+
+    Private Shared Function Marks() As Polyline()
+        Return Cad.Ui(Function() Enumerable.Range(0, vallatro_seperate.oIdC_MarkSquar.Count).Select(
+                          Function(i) DirectCast(vallatro_seperate.oIdC_MarkSquar(i).GetObject(OpenMode.ForRead), Polyline)).ToArray())
+    End Function
+
+    <Fact>
+    Public Sub PlugInLoadsAndItsCommandsRunWhenTyped()
+        Dim start As New ProcessStartInfo("mono", "AcadStandIn.exe App.dll """ & TwoFrames("a.dwg") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using standIn = Process.Start(start)
+            standIn.StandardInput.Write("nnn" & vbLf & "ZOOM" & vbLf)
+            standIn.StandardInput.Close()
+            Assert.Equal("Command: nnn" & vbLf & "Command: ZOOM" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Command: ", standIn.StandardOutput.ReadToEnd())
+            Assert.Equal("", standIn.StandardError.ReadToEnd())
+            standIn.WaitForExit()
+            Assert.Equal(0, standIn.ExitCode)
+        End Using
+        Cad.Open(TwoFrames("a.dwg"))
+        Cad.Command("fg")
+        Assert.Equal(2, Marks().Length)
+        Assert.Equal(0, DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count)
+    End Sub
+
+    <Fact>
+    Public Sub FGOutlinesEachFrameInRedOnALayerThatDoesNotPlot()
+        Dim doc = Cad.Open(TwoFrames("a.dwg"))
+        Cad.Command("FG")
+        Dim outlines = Marks()
+        Assert.Equal({"((0,0,0),(420,297,0))", "((500,0,0),(920,297,0))"}, outlines.Select(Function(p) p.GeometricExtents.ToString()).OrderBy(Function(s) s))
+        Assert.All(outlines, Sub(p)
+                                 Assert.Equal("VALLATRO_NoPlot", p.Layer)
+                                 Assert.Equal(1, p.ColorIndex)
+                                 Assert.True(p.Closed)
+                             End Sub)
+        Dim layers = DirectCast(doc.Database.LayerTableId.GetObject(OpenMode.ForRead), LayerTable)
+        Assert.False(DirectCast(layers("VALLATRO_NoPlot").GetObject(OpenMode.ForRead), LayerTableRecord).IsPlottable)
+    End Sub
+
+    <Fact>
+    Public Sub BBBPlotsEachFrameToAPdfUnderE1()
+        Dim drawing = TwoFrames(Path.Combine("sub", "a.dwg"))
+        Cad.Open(drawing)
+        Dim name = Cad.Ui(Function() vallatro_seperate.AskDwgNameWithSubPath())
+        Dim target = Path.Combine("E:", "1", name.Replace("\"c, Path.DirectorySeparatorChar))
+        Directory.CreateDirectory(Path.GetDirectoryName(target))
+        Try
+            Cad.Command("BBB")
+            Assert.Equal({"2"}, Cad.Messages)
+            Dim first = File.ReadAllLines(target & "_1.PDF")
+            Assert.Contains("Device: DWG To PDF.pc3", first)
+            Assert.Contains("Media: ANSI_A_(8.50_x_11.00_Inches)", first)
+            Assert.Contains("Rotation: Degrees090", first)
+            Assert.Contains("Style sheet: 未用", first)
+            Assert.Contains("LINE|DETAIL|256|40,60|380,250", first)
+            Assert.DoesNotContain(first, Function(l) l.Contains("VALLATRO_NoPlot") OrElse l.Contains("560,100"))
+            Assert.Contains("LINE|DETAIL|256|560,100|860,100", File.ReadAllLines(target & "_2.PDF"))
+            Assert.False(File.Exists(target & "_3.PDF"))
+        Finally
+            Directory.Delete("E:", True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BFFOpensThePickedDrawingAndClosesItUnsaved()
+        Dim doc = Cad.Open(TwoFrames("a.dwg"))
+        Dim b = TwoFrames("b.dwg")
+        Cad.Answers.Enqueue(b)
+        Cad.Command("BFF")
+        Assert.Equal({"OK"}, Cad.Messages)
+        Assert.Same(doc, Cad.DocumentManager().MdiActiveDocument)
+        Assert.Equal("._zoom _all" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Unknown command ""ALL""." & vbLf, Cad.Output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LayoutListShowsEachLayoutThenListsThemInTabOrder()
+        Cad.Open(Cad.Drawing(Path.Combine(folder, "a.dwg"), "LAYOUT|Model|0", "LAYOUT|B-plan|1", "LAYOUT|A-plan|2"))
+        Cad.Command("LayoutList")
+        Assert.Equal({"A-plan", "B-plan", "Model"}, Cad.Messages)
+        Assert.Equal("Model" & vbCrLf & "B-plan" & vbCrLf & "A-plan" & vbCrLf, Cad.Output.ToString())
+        Assert.Equal("Model", Cad.Ui(Function() LayoutManager.Current.CurrentLayout))
+    End Sub
+
+    <Fact>
+    Public Sub NNNWorksOutTheNameWithItsSubFolderAndShowsNothing()
+        Cad.Open(TwoFrames(Path.Combine("sub", "a.dwg")))
+        Cad.Command("NNN")
+        Assert.Equal("", Cad.Output.ToString())
+        Assert.Empty(Cad.Messages)
+        Dim expected = folder.Substring(folder.IndexOf("/"c, 1) + 1).Replace("/"c, "\"c) & "\sub\a"
+        Assert.Equal(expected, Cad.Ui(Function() vallatro_seperate.AskDwgNameWithSubPath()))
+    End Sub
+
+    <Fact>
+    Public Sub ExpiryChecksPassAsWritten()
+        Cad.Open(TwoFrames("a.dwg"))
+        Assert.False(Cad.Ui(Function() DWG_seperate2012.vallatro_expiredCheck.DLL_Expired()))
+        Assert.False(Cad.Ui(Function() DWG_seperate2012.vallatro_expiredCheck.DWG_Expired()))
+    End Sub
+
+    <Fact>
+    Public Sub PlotWindow2PlotsAWindowOfTheCurrentLayoutToPdf()
+        Cad.Open(TwoFrames("a.dwg"))
+        Dim pdf = Path.Combine(folder, "w.pdf")
+        Assert.True(Cad.Ui(Function() C_test.plotWindow2(New Extents2d(0, 0, 420, 297), pdf)))
+        Assert.Equal({"Device: DWG To PDF.pc3", "Media: ANSI_A_(8.50_x_11.00_Inches)", "Style sheet: ", "Plot type: Window", "Rotation: Degrees000",
+                      "Layout: Model", "Window: (0,0)-(420,297)", Cad.Frame(0, 0, 420, 297), "LINE|DETAIL|256|40,60|380,250"}, File.ReadAllLines(pdf))
+    End Sub
+End Class
