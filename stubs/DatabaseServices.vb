@@ -2,7 +2,6 @@
 ' uses (objects and ids, layer and block tables, layouts, extents, Wblock and SaveAs). A plain
 ' replacement, no part of AutoCAD. Drawings are files in the stand-in's own text format
 ' (DrawingFile.vb). A transaction does not roll back: what is changed stays changed.
-Imports System.Globalization
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.Geometry
@@ -113,8 +112,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public MustInherit Class DBObject
-        Friend Id As ObjectId
-        Public ReadOnly Property IsErased As Boolean
+        Friend Id As ObjectId, IsErased As Boolean
 
         Public ReadOnly Property ObjectId As ObjectId
             Get
@@ -123,7 +121,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Sub [Erase](erasing As Boolean)
-            _IsErased = erasing
+            IsErased = erasing
         End Sub
 
         Public Sub UpgradeOpen()
@@ -187,7 +185,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    Public Class Line
+    Friend Class Line
         Inherits Entity
 
         Public Sub New()
@@ -196,7 +194,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     ''' <summary>An object of an application that is not loaded; it cannot be copied to another drawing.</summary>
-    Public Class ProxyEntity
+    Friend Class ProxyEntity
         Inherits Entity
 
         Public Sub New()
@@ -230,7 +228,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
         Friend BlockId As ObjectId, Pos As Point3d
 
-        Public Sub New(position As Point3d, blockTableRecord As ObjectId)
+        Friend Sub New(position As Point3d, blockTableRecord As ObjectId)
             MyBase.New("INSERT")
             BlockId = blockTableRecord
             Pos = position

@@ -47,7 +47,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return e
         End Function
 
-        Private Function ReadPoint(text As String) As Point2d
+        Function ReadPoint(text As String) As Point2d
             Dim xy = text.Split(","c)
             Return New Point2d(Double.Parse(xy(0), CultureInfo.InvariantCulture), Double.Parse(xy(1), CultureInfo.InvariantCulture))
         End Function

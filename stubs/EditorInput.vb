@@ -162,16 +162,17 @@ Namespace Autodesk.AutoCAD.EditorInput
             Dim answer = CommandLine.In.ReadLine()
             If answer Is Nothing OrElse answer.Trim() = "*Cancel*" Then Return New PromptEntityResult(PromptStatus.Cancel, ObjectId.Null)
             If answer.Trim() = "" Then Return New PromptEntityResult(PromptStatus.None, ObjectId.Null)
-            Dim xy = answer.Split(","c)
-            Dim x, y As Double
-            If xy.Length = 2 AndAlso Double.TryParse(xy(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, x) AndAlso
-                    Double.TryParse(xy(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, y) Then
-                Dim box = DirectCast(CurrentViewportObjectId.GetObject(OpenMode.ForRead), ViewportTableRecord).Height / 100 + Tolerance
-                Dim picked = doc.Database.CurrentSpace.Entities().LastOrDefault(
-                    Function(e) e.Segments().Any(Function(s) Meets(s(0), s(1), x - box, y - box, x + box, y + box)))
-                If picked IsNot Nothing Then Return New PromptEntityResult(PromptStatus.OK, picked.ObjectId)
-            End If
-            Return New PromptEntityResult(PromptStatus.Error, ObjectId.Null)
+            Dim pick As Point2d
+            Try
+                pick = DrawingFile.ReadPoint(answer)
+            Catch ex As SystemException
+                Return New PromptEntityResult(PromptStatus.Error, ObjectId.Null)
+            End Try
+            Dim box = DirectCast(CurrentViewportObjectId.GetObject(OpenMode.ForRead), ViewportTableRecord).Height / 100 + Tolerance
+            Dim picked = doc.Database.CurrentSpace.Entities().LastOrDefault(
+                Function(e) e.Segments().Any(Function(s) Meets(s(0), s(1), pick.X - box, pick.Y - box, pick.X + box, pick.Y + box)))
+            If picked Is Nothing Then Return New PromptEntityResult(PromptStatus.Error, ObjectId.Null)
+            Return New PromptEntityResult(PromptStatus.OK, picked.ObjectId)
         End Function
 
         ''' <summary>Draws on the screen only; the stand-in has none.</summary>

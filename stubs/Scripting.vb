@@ -24,10 +24,11 @@ Namespace Scripting
         End Function
     End Class
 
-    Public Class Folder
+    ''' <summary>What a folder and a file both have: a path and a name.</summary>
+    Public MustInherit Class Item
         Public ReadOnly Property Path As String
 
-        Friend Sub New(path As String)
+        Protected Sub New(path As String)
             Me.Path = path.TrimEnd("\"c, "/"c)
         End Sub
 
@@ -36,6 +37,14 @@ Namespace Scripting
                 Return IO.Path.GetFileName(Path)
             End Get
         End Property
+    End Class
+
+    Public Class Folder
+        Inherits Item
+
+        Friend Sub New(path As String)
+            MyBase.New(path)
+        End Sub
 
         ''' <summary>The files in the folder, by name.</summary>
         Public ReadOnly Property Files As List(Of File)
@@ -52,16 +61,10 @@ Namespace Scripting
     End Class
 
     Public Class File
-        Public ReadOnly Property Path As String
+        Inherits Item
 
         Friend Sub New(path As String)
-            Me.Path = path
+            MyBase.New(path)
         End Sub
-
-        Public ReadOnly Property Name As String
-            Get
-                Return IO.Path.GetFileName(Path)
-            End Get
-        End Property
     End Class
 End Namespace
