@@ -22,7 +22,8 @@ Public Class CommandTests
 
     <Fact>
     Public Sub PlugInLoadsAndItsCommandsRunWhenTyped()
-        Dim start As New ProcessStartInfo("mono", "AcadStandIn.exe App.dll """ & TwoFrames("a.dwg") & """") With {
+        Dim here = AppDomain.CurrentDomain.BaseDirectory
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" ""{2}""", Path.Combine(here, "AcadStandIn.exe"), Path.Combine(here, "App.dll"), TwoFrames("a.dwg"))) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Using standIn = Process.Start(start)
             standIn.StandardInput.Write("nnn" & vbLf & "ZOOM" & vbLf)
