@@ -223,6 +223,21 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub TheListPlotsPaperSpaceFramesFromTheirLayout()
+        Cad.Open(ThreeFrames("a.dwg"))
+        Dim b = ThreeFrames("b.dwg", "LAYOUT|Sheet1|1", Cad.Frame(0, 0, 210, 297), "LINE|DETAIL|256|10,10|50,10")
+        Dim dialog = Cad.SmPlot()
+        Cad.Answers.Enqueue(b)
+        Cad.Click(dialog.Add_DWG)
+        SaveTo(dialog)
+        Cad.Ui(Sub() dialog.RB_PS.Checked = True)
+        Cad.Click(dialog.Start)
+        Assert.Equal({"1 " & b & " POK"}, Cad.Rows(dialog))
+        Assert.Equal({"b_Sheet1_1.PDF"}, Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName))
+        Assert.Equal({"Layout: Sheet1", "Window: (0,0)-(210,297)", Cad.Frame(0, 0, 210, 297), "LINE|DETAIL|256|10,10|50,10"}, System.IO.File.ReadAllLines(Path.Combine(saveFolder, "b_Sheet1_1.PDF")).Skip(5))
+    End Sub
+
+    <Fact>
     Public Sub StopEndsTheListBetweenDrawings()
         Cad.Open(ThreeFrames("a.dwg"))
         Dim a = ThreeFrames("b.dwg"), b = ThreeFrames("c.dwg")
