@@ -223,7 +223,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
     End Class
 
-    ''' <summary>An insert of a block: the block's entities with its base point moved to Position.</summary>
+    ''' <summary>An insert of a block: the block's entities with its origin moved to the insertion point.</summary>
     Public Class BlockReference
         Inherits Entity
         Friend BlockId As ObjectId, Pos As Point3d
@@ -267,17 +267,19 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits DBObject
         Friend ReadOnly Records As New List(Of ObjectId)
 
+        Private Function Named(key As String) As IEnumerable(Of ObjectId)
+            Return Records.Where(Function(id) String.Equals(DirectCast(id.GetObject(OpenMode.ForRead), SymbolTableRecord).Name, key, StringComparison.OrdinalIgnoreCase))
+        End Function
+
         Default Public ReadOnly Property Item(key As String) As ObjectId
             Get
-                For Each id In Records
-                    If String.Equals(DirectCast(id.GetObject(OpenMode.ForRead), SymbolTableRecord).Name, key, StringComparison.OrdinalIgnoreCase) Then Return id
-                Next
-                Throw New KeyNotFoundException("eKeyNotFound: " & key)
+                If Not Has(key) Then Throw New KeyNotFoundException("eKeyNotFound: " & key)
+                Return Named(key).First()
             End Get
         End Property
 
         Public Function Has(key As String) As Boolean
-            Return Records.Any(Function(id) String.Equals(DirectCast(id.GetObject(OpenMode.ForRead), SymbolTableRecord).Name, key, StringComparison.OrdinalIgnoreCase))
+            Return Named(key).Any()
         End Function
 
         Public Function Add(value As SymbolTableRecord) As ObjectId
@@ -493,7 +495,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Function AddLayout(name As String, tabOrder As Integer) As Layout
-            If FindLayout(name) IsNot Nothing Then Return FindLayout(name)
+            Dim existing = FindLayout(name)
+            If existing IsNot Nothing Then Return existing
             Dim isModel = name.Equals("Model", StringComparison.OrdinalIgnoreCase)
             Dim block = AddBlock(If(isModel, BlockTableRecord.ModelSpace, "*Paper_Space" & Layouts.Count(Function(l) Not l.ModelType)))
             block.IsLayout = True
@@ -596,7 +599,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             DrawingFile.Write(Me, fileName)
-            Me.SetFile(fileName)
+            SetFile(fileName)
         End Sub
 
         ''' <summary>AutoCAD names a drawing by its full path in Windows form.</summary>
