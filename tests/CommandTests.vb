@@ -79,14 +79,14 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub BFFOpensThePickedDrawingAndClosesItUnsaved()
+    Public Sub BFFOpensEachPickedDrawingInTurnAndClosesItUnsaved()
         Dim doc = Cad.Open(TwoFrames("a.dwg"))
-        Dim b = TwoFrames("b.dwg")
-        Cad.Answers.Enqueue(b)
+        Cad.Answers.Enqueue("""" & TwoFrames("b.dwg") & """ """ & TwoFrames("c.dwg") & """")
         Cad.Command("BFF")
-        Assert.Equal({"OK"}, Cad.Messages)
+        Assert.Equal({"OK", "OK"}, Cad.Messages)
         Assert.Same(doc, Cad.DocumentManager().MdiActiveDocument)
-        Assert.Equal("._zoom _all" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Unknown command ""ALL""." & vbLf, Cad.Output.ToString())
+        Dim zoom = "._zoom _all" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Unknown command ""ALL""." & vbLf
+        Assert.Equal(zoom & zoom, Cad.Output.ToString())
     End Sub
 
     <Fact>

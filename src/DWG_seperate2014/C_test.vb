@@ -35,6 +35,7 @@ Public Class C_test
 
 
         Dim dlg As New System.Windows.Forms.OpenFileDialog()
+        dlg.Multiselect = True
         If dlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             For Each fn As String In dlg.FileNames
                 Dim dm As DocumentCollection = acapp.DocumentManager
