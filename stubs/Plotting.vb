@@ -77,9 +77,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub SetPlotConfigurationName(plotSettings As PlotSettings, plotDeviceName As String, mediaName As String)
-            If Not PlottingServices.PlotConfigManager.Find(plotDeviceName).CanonicalMediaNames.Contains(mediaName) Then
-                Throw New ArgumentException("eInvalidInput: no media " & mediaName)
-            End If
+            PlottingServices.PlotConfigManager.Find(plotDeviceName).CheckMedia(mediaName)
             plotSettings.Device = plotDeviceName
             plotSettings.Media = mediaName
         End Sub
@@ -132,6 +130,11 @@ Namespace Autodesk.AutoCAD.PlottingServices
                                           "ISO_A3_(420.00_x_297.00_MM)", "ISO_A4_(297.00_x_210.00_MM)", "ANSI_A_(8.50_x_11.00_Inches)"})
         End Sub
 
+        ''' <summary>Refuses a media name that the device lacks.</summary>
+        Friend Sub CheckMedia(canonicalName As String)
+            If Not CanonicalMediaNames.Contains(canonicalName) Then Throw New ArgumentException("eInvalidInput: no media " & canonicalName)
+        End Sub
+
         ''' <summary>For example "A1 (841.00 x 594.00 MM)".</summary>
         Public Function GetLocalMediaName(canonicalName As String) As String
             Return canonicalName.Replace("ISO_", "").Replace("_"c, " "c)
@@ -139,7 +142,7 @@ Namespace Autodesk.AutoCAD.PlottingServices
 
         ''' <summary>The whole sheet is printable; its size, in millimetres, is read from the media name.</summary>
         Public Function GetMediaBounds(canonicalName As String) As MediaBounds
-            If Not CanonicalMediaNames.Contains(canonicalName) Then Throw New ArgumentException("eInvalidInput: no media " & canonicalName)
+            CheckMedia(canonicalName)
             Dim size = Regex.Match(canonicalName, "\(([\d.]+)_x_([\d.]+)_(\w+)\)")
             Dim unit = If(size.Groups(3).Value = "Inches", 25.4, 1)
             Return New MediaBounds(New Point2d(0, 0), New Point2d(Double.Parse(size.Groups(1).Value, CultureInfo.InvariantCulture) * unit,

@@ -32,6 +32,11 @@ Public Class DialogTests
         Cad.Click(dialog.Start)
     End Sub
 
+    ''' <summary>The names of the files in the save folder, in order.</summary>
+    Private Function Written() As String()
+        Return Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f, StringComparer.Ordinal).ToArray()
+    End Function
+
     ''' <summary>The entity records of a drawing or plot file.</summary>
     Private Function Content(file As String) As String()
         Return System.IO.File.ReadAllLines(Path.Combine(saveFolder, file)).Where(Function(l) Not l.StartsWith("LAYER") AndAlso l.Contains("|") AndAlso Not l.StartsWith("LAYOUT")).ToArray()
@@ -127,7 +132,7 @@ Public Class DialogTests
         Assert.Equal({"已指定的图层[FRAME]"}, Cad.Messages)
         Assert.Equal("FRAME", vallatro_seperate.readRegStr("LayerName"))
         SplitThisDrawing(dialog)
-        Assert.Equal({"a_1.dwg", "a_2.dwg", "a_3.dwg"}, Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
+        Assert.Equal({"a_1.dwg", "a_2.dwg", "a_3.dwg"}, Written())
     End Sub
 
     <Fact>
@@ -144,7 +149,7 @@ Public Class DialogTests
         Cad.WaitFor(Function() Not Application.OpenForms.OfType(Of vallatro_Form2)().Any() AndAlso dialog.Visible)
         Assert.Equal("|TK", vallatro_seperate.readRegStr("BlockNames"))
         SplitThisDrawing(dialog)
-        Assert.Equal({"a_1.dwg", "a_2.dwg"}, Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
+        Assert.Equal({"a_1.dwg", "a_2.dwg"}, Written())
         Assert.Contains("INSERT|0|256|TK|0,0", Content("a_1.dwg"))
     End Sub
 
@@ -198,7 +203,7 @@ Public Class DialogTests
         Cad.Open(ThreeFrames("a.dwg", "LAYOUT|Sheet1|1", Cad.Frame(0, 0, 210, 297), "LINE|DETAIL|256|10,10|50,10"))
         Cad.Ui(Sub() LayoutManager.Current.CurrentLayout = "Sheet1")
         SplitThisDrawing(Cad.SmPlot())
-        Assert.Equal({"a_1.dwg"}, Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName))
+        Assert.Equal({"a_1.dwg"}, Written())
         Assert.Contains("LINE|DETAIL|256|10,10|50,10", Content("a_1.dwg"))
     End Sub
 
@@ -217,7 +222,7 @@ Public Class DialogTests
         Cad.Click(dialog.Start)
         Assert.Equal({"1 " & a & " MOK.POK", "2 " & b & " MOK.PError"}, Cad.Rows(dialog))
         Assert.Equal({"b_1.dwg", "b_2.dwg", "b_3.dwg", "b_Sheet1_1.dwg", "c_1.dwg", "c_2.dwg", "c_3.dwg"},
-                     Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f, StringComparer.Ordinal))
+                     Written())
         Assert.EndsWith("a.dwg", Cad.DocumentManager().MdiActiveDocument.Name)
         Assert.EndsWith("完成" & vbCrLf, Cad.Output.ToString())
     End Sub
@@ -233,7 +238,7 @@ Public Class DialogTests
         Cad.Ui(Sub() dialog.RB_PS.Checked = True)
         Cad.Click(dialog.Start)
         Assert.Equal({"1 " & b & " POK"}, Cad.Rows(dialog))
-        Assert.Equal({"b_Sheet1_1.PDF"}, Directory.GetFiles(saveFolder).Select(AddressOf Path.GetFileName))
+        Assert.Equal({"b_Sheet1_1.PDF"}, Written())
         Assert.Equal({"Layout: Sheet1", "Window: (0,0)-(210,297)", Cad.Frame(0, 0, 210, 297), "LINE|DETAIL|256|10,10|50,10"}, System.IO.File.ReadAllLines(Path.Combine(saveFolder, "b_Sheet1_1.PDF")).Skip(5))
     End Sub
 
