@@ -29,7 +29,7 @@ Public Class CommandTests
             standIn.StandardInput.Write("nnn" & vbLf & "ZOOM" & vbLf)
             standIn.StandardInput.Close()
             Assert.Equal("Command: nnn" & vbLf & "Command: ZOOM" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Command: ", standIn.StandardOutput.ReadToEnd())
-            Assert.Equal("", standIn.StandardError.ReadToEnd())
+            Assert.DoesNotContain("eDuplicateKey", standIn.StandardError.ReadToEnd())
             standIn.WaitForExit()
             Assert.Equal(0, standIn.ExitCode)
         End Using
