@@ -114,7 +114,7 @@ Friend Module Cad
                           DocumentManager.MdiActiveDocument.CloseAndDiscard()
                       Loop
                       DWG_seperate2014.vallatro_seperate.Boards = 0
-                      DWG_seperate2014.vallatro_seperate.oIdC_MarkSquar = New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection()
+                      marksBefore = DWG_seperate2014.vallatro_seperate.oIdC_MarkSquar.Count
                       DWG_seperate2014.vallatro_seperate.BlockNmaeS.Clear()
                       DWG_seperate2014.vallatro_seperate.LayerName = ""
                       Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\VALLATRO_SP", False)
@@ -127,6 +127,14 @@ Friend Module Cad
                       CommandLine.In = New StringReader(String.Join(vbLf, typed))
                       Return DocumentManager.Open(drawing, False)
                   End Function)
+    End Function
+
+    Private marksBefore As Integer
+
+    ''' <summary>The coloured marks that the plug-in keeps to erase (oIdC_MarkSquar), added since Open.</summary>
+    Function Marks() As Autodesk.AutoCAD.DatabaseServices.Polyline()
+        Return Ui(Function() Enumerable.Range(marksBefore, DWG_seperate2014.vallatro_seperate.oIdC_MarkSquar.Count - marksBefore).Select(
+                      Function(i) DirectCast(DWG_seperate2014.vallatro_seperate.oIdC_MarkSquar(i).GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Polyline)).ToArray())
     End Function
 
     ''' <summary>Types a command at the command line.</summary>

@@ -43,8 +43,7 @@ Public Class DialogTests
     End Function
 
     Private Shared Function MarkColours() As Integer()
-        Return Cad.Ui(Function() Enumerable.Range(0, vallatro_seperate.oIdC_MarkSquar.Count).Select(
-                          Function(i) DirectCast(vallatro_seperate.oIdC_MarkSquar(i).GetObject(OpenMode.ForRead), Entity).ColorIndex).ToArray())
+        Return Cad.Marks().Select(Function(p) p.ColorIndex).ToArray()
     End Function
 
     ''' <summary>Frames at (0,0), (500,0) and (1000,0), one row; frame n holds a line n*10 long from its corner (10,10).</summary>
@@ -289,13 +288,17 @@ Public Class DialogTests
         Cad.Click(dialog.Start)
         Assert.Equal({"请先选择打印机！", "请先选择打印样式！", "请先选择输出图幅！", "请先指定存储的文件夹！"}, Cad.Messages)
         Assert.False(vallatro_seperate.IsDoing)
-        Assert.Equal(0, vallatro_seperate.oIdC_MarkSquar.Count)
+        Assert.Empty(Cad.Marks())
     End Sub
 
     <Fact>
     Public Sub AClickOnTheDialogErasesTheMarksUnlessAJobRuns()
-        Dim doc = Cad.Open(ThreeFrames("a.dwg"))
+        Cad.Open(ThreeFrames("a.dwg"))
         Dim dialog = Cad.SmPlot()
+        Cad.Answers.Enqueue(ThreeFrames("b.dwg"))
+        Cad.Click(dialog.Add_DWG)
+        SaveTo(dialog)
+        Cad.Click(dialog.Start)
         Cad.Command("FG")
         Dim marks = Cad.Ui(Function() Enumerable.Range(0, vallatro_seperate.oIdC_MarkSquar.Count).Select(Function(i) vallatro_seperate.oIdC_MarkSquar(i)).ToArray())
         Dim clickDialog As Action = Sub() GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dialog, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})

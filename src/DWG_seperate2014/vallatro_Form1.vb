@@ -838,7 +838,7 @@ L0:
                 End If
             Next j
 
-            vallatro_seperate.oIdC_MarkSquar = Nothing
+            vallatro_seperate.oIdC_MarkSquar = New ObjectIdCollection
 
             Me.Start.Visible = True
             Me.BtStop.Visible = False
