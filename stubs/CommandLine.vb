@@ -1,7 +1,8 @@
 ' Stands in for AutoCAD: its command line, the host's part and no more. A plain replacement, no part
 ' of AutoCAD. It loads a plug-in as NETLOAD does, opens the drawing given (or a new, unnamed one) and
 ' runs each typed command on the UI thread while a WinForms message loop keeps the plug-in's
-' dialogs working. End of input, or QUIT, ends it.
+' dialogs working. Of AutoCAD's own commands it knows only ZOOM All/Extents. End of input, or QUIT,
+' ends it.
 '   MONO_IOMAP=all mono AcadStandIn.exe <plug-in dll> [drawing]
 Imports System.Collections.Concurrent
 Imports System.IO
@@ -37,16 +38,36 @@ Public NotInheritable Class CommandLine
         commands = found
     End Sub
 
-    ''' <summary>Runs a command by its name, then the strings that were sent to the command line meanwhile.</summary>
-    Public Shared Sub Execute(name As String)
-        Run(name)
+    ''' <summary>Runs a typed line, then the strings that were sent to the command line meanwhile.</summary>
+    Public Shared Sub Execute(line As String)
+        RunWords(line)
         Do While sent.Count > 0
             Dim text = sent.Dequeue()
             Out.WriteLine(text)
-            For Each word In text.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-                Run(word)
-            Next
+            RunWords(text)
         Loop
+    End Sub
+
+    ''' <summary>As in AutoCAD, a space ends a word: each word is a command, or the option of the ZOOM before it.</summary>
+    Private Shared Sub RunWords(text As String)
+        Dim words As New Queue(Of String)(text.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries).Select(Function(w) w.TrimStart("."c, "_"c)))
+        Do While words.Count > 0
+            Dim name = words.Dequeue()
+            If name.Equals("ZOOM", StringComparison.OrdinalIgnoreCase) Then
+                Zoom(If(words.Count > 0, words.Dequeue(), ""))
+            ElseIf name <> "" Then
+                Run(name)
+            End If
+        Loop
+    End Sub
+
+    ''' <summary>The host's own ZOOM, with the options that the plug-in sends: All or Extents shows the extents of the active drawing.</summary>
+    Private Shared Sub Zoom(value As String)
+        If value.Equals("ALL", StringComparison.OrdinalIgnoreCase) OrElse value.Equals("EXTENTS", StringComparison.OrdinalIgnoreCase) Then
+            CType(Application.AcadApplication, Autodesk.AutoCAD.Interop.AcadApplication).ZoomExtents()
+        Else
+            Out.WriteLine("ZOOM takes All or Extents.")
+        End If
     End Sub
 
     Friend Shared Sub Send(text As String)
@@ -55,8 +76,6 @@ Public NotInheritable Class CommandLine
 
     ''' <summary>A command runs on an instance of its class kept for the active drawing, as AutoCAD keeps one.</summary>
     Private Shared Sub Run(name As String)
-        name = name.Trim().TrimStart("."c, "_"c)
-        If name = "" Then Return
         Dim method As MethodInfo = Nothing
         If Not commands.TryGetValue(name, method) Then
             Out.WriteLine("Unknown command """ & name.ToUpperInvariant() & """.")

@@ -15,27 +15,22 @@ Public Class CommandTests
                            Cad.Frame(500, 0, 920, 297), "LINE|DETAIL|256|560,100|860,100", "LINE|DETAIL|256|1000,0|1100,100")
     End Function
 
-    Private Shared Function Marks() As Polyline()
-        Return Cad.Ui(Function() Enumerable.Range(0, vallatro_seperate.oIdC_MarkSquar.Count).Select(
-                          Function(i) DirectCast(vallatro_seperate.oIdC_MarkSquar(i).GetObject(OpenMode.ForRead), Polyline)).ToArray())
-    End Function
-
     <Fact>
     Public Sub PlugInLoadsAndItsCommandsRunWhenTyped()
         Dim here = AppDomain.CurrentDomain.BaseDirectory
         Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" ""{2}""", Path.Combine(here, "AcadStandIn.exe"), Path.Combine(here, "App.dll"), TwoFrames("a.dwg"))) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Using standIn = Process.Start(start)
-            standIn.StandardInput.Write("nnn" & vbLf & "ZOOM" & vbLf)
+            standIn.StandardInput.Write("nnn" & vbLf & "NOSUCH" & vbLf)
             standIn.StandardInput.Close()
-            Assert.Equal("Command: nnn" & vbLf & "Command: ZOOM" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Command: ", standIn.StandardOutput.ReadToEnd())
+            Assert.Equal("Command: nnn" & vbLf & "Command: NOSUCH" & vbLf & "Unknown command ""NOSUCH""." & vbLf & "Command: ", standIn.StandardOutput.ReadToEnd())
             Assert.DoesNotContain("eDuplicateKey", standIn.StandardError.ReadToEnd())
             standIn.WaitForExit()
             Assert.Equal(0, standIn.ExitCode)
         End Using
         Cad.Open(TwoFrames("a.dwg"))
         Cad.Command("fg")
-        Assert.Equal(2, Marks().Length)
+        Assert.Equal(2, Cad.Marks().Length)
         Assert.Equal(0, DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count)
     End Sub
 
@@ -43,7 +38,7 @@ Public Class CommandTests
     Public Sub FGOutlinesEachFrameInRedOnALayerThatDoesNotPlot()
         Dim doc = Cad.Open(TwoFrames("a.dwg"))
         Cad.Command("FG")
-        Dim outlines = Marks()
+        Dim outlines = Cad.Marks()
         Assert.Equal({"((0,0,0),(420,297,0))", "((500,0,0),(920,297,0))"}, outlines.Select(Function(p) p.GeometricExtents.ToString()).OrderBy(Function(s) s))
         Assert.All(outlines, Sub(p)
                                  Assert.Equal("VALLATRO_NoPlot", p.Layer)
@@ -81,12 +76,14 @@ Public Class CommandTests
     <Fact>
     Public Sub BFFOpensEachPickedDrawingInTurnAndClosesItUnsaved()
         Dim doc = Cad.Open(TwoFrames("a.dwg"))
+        Dim view = Cad.Ui(Function() DirectCast(doc.Editor.CurrentViewportObjectId.GetObject(OpenMode.ForWrite), ViewportTableRecord))
+        view.Width = 1
         Cad.Answers.Enqueue("""" & TwoFrames("b.dwg") & """ """ & TwoFrames("c.dwg") & """")
         Cad.Command("BFF")
         Assert.Equal({"OK", "OK"}, Cad.Messages)
         Assert.Same(doc, Cad.DocumentManager().MdiActiveDocument)
-        Dim zoom = "._zoom _all" & vbLf & "Unknown command ""ZOOM""." & vbLf & "Unknown command ""ALL""." & vbLf
-        Assert.Equal(zoom & zoom, Cad.Output.ToString())
+        Assert.Equal("._zoom _all" & vbLf & "._zoom _all" & vbLf, Cad.Output.ToString())
+        Assert.Equal(1100, view.Width)
     End Sub
 
     <Fact>
