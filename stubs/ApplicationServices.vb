@@ -144,5 +144,10 @@ Namespace Autodesk.AutoCAD.Interop
             view.Width = ext.MaxPoint.X - ext.MinPoint.X
             view.Height = ext.MaxPoint.Y - ext.MinPoint.Y
         End Sub
+
+        ''' <summary>As ZoomExtents: the stand-in's drawings have no limits.</summary>
+        Public Sub ZoomAll()
+            ZoomExtents()
+        End Sub
     End Class
 End Namespace

@@ -129,8 +129,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     ''' <summary>
-    ''' An entity is drawn as lines from point to point (Pts, closed when IsClosed); Kind is its type
-    ''' name in selection filters and in the drawing file.
+    ''' An entity is drawn as lines from point to point (Pts, closed when IsClosed); Kind is its DXF
+    ''' name, its type name in selection filters and in the drawing file.
     ''' </summary>
     Public MustInherit Class Entity
         Inherits DBObject
@@ -198,7 +198,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
 
         Public Sub New()
-            MyBase.New("ProxyEntity")
+            MyBase.New("ACAD_PROXY_ENTITY")
         End Sub
     End Class
 
@@ -243,6 +243,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend ReadOnly Property Block As DatabaseServices.BlockTableRecord
             Get
                 Return DirectCast(BlockId.Db.Open(BlockId, False), DatabaseServices.BlockTableRecord)
+            End Get
+        End Property
+
+        ''' <summary>The dynamic block that the inserted anonymous block was made from; else the inserted block.</summary>
+        Public ReadOnly Property DynamicBlockTableRecord As ObjectId
+            Get
+                If Block.DynamicBlock Is Nothing Then Return BlockId
+                Return BlockId.Db.Blocks(Block.DynamicBlock)
             End Get
         End Property
 
@@ -307,6 +315,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Const ModelSpace As String = "*Model_Space"
         Friend ReadOnly Ids As New List(Of ObjectId)
         Friend IsLayout As Boolean
+        ''' <summary>The name of the dynamic block that this anonymous block was made from, if any.</summary>
+        Friend DynamicBlock As String
 
         Public Function AppendEntity(entity As Entity) As ObjectId
             Ids.Add(Id.Db.AddObject(entity))
@@ -422,6 +432,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class Database
+        Implements IDisposable
         Private ReadOnly objects As New List(Of DBObject)
         Public ReadOnly Property TransactionManager As New TransactionManager()
         Public ReadOnly Property BlockTableId As ObjectId
@@ -600,6 +611,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             DrawingFile.Write(Me, fileName)
             SetFile(fileName)
+        End Sub
+
+        ''' <summary>The stand-in's drawings hold nothing outside managed memory, so there is nothing to free.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         ''' <summary>AutoCAD names a drawing by its full path in Windows form.</summary>

@@ -4,12 +4,13 @@
 ' One record a line, its fields separated by "|", points written x,y; a line starting with "#" is a
 ' comment.
 '   LAYER|name|colour index|plottable (1 or 0)
-'   BLOCK|name                  the entity records that follow define this block
+'   BLOCK|name[|dynamic block]  the entity records that follow define this block; an anonymous block
+'                               (*U...) names the dynamic block it was made from when that was changed
 '   LAYOUT|name|tab order       the entity records that follow lie in this layout ("Model" is model space)
 '   LINE|layer|colour|x1,y1|x2,y2
 '   LWPOLYLINE|layer|colour|closed (1 or 0)|x1,y1|x2,y2|...
 '   INSERT|layer|colour|block name|x,y            the block, its origin placed at x,y
-'   ProxyEntity|layer|colour|x1,y1|x2,y2          an object of an application that is not loaded
+'   ACAD_PROXY_ENTITY|layer|colour|x1,y1|x2,y2    an object of an application that is not loaded
 Imports System.Globalization
 Imports System.IO
 Imports Autodesk.AutoCAD.Geometry
@@ -24,7 +25,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim f = line.Split("|"c)
                 Select Case f(0).ToUpperInvariant()
                     Case "LAYER" : db.AddLayer(f(1), CShort(f(2)), f(3) = "1")
-                    Case "BLOCK" : owner = db.AddBlock(f(1))
+                    Case "BLOCK" : owner = db.AddBlock(f(1)) : owner.DynamicBlock = f.ElementAtOrDefault(2)
                     Case "LAYOUT" : owner = db.AddLayout(f(1), CInt(f(2))).Block
                     Case Else : owner.AppendEntity(ReadEntity(db, f))
                 End Select
@@ -36,7 +37,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim e As Entity
             Select Case f(0).ToUpperInvariant()
                 Case "LINE" : e = New Line()
-                Case "PROXYENTITY" : e = New ProxyEntity()
+                Case "ACAD_PROXY_ENTITY" : e = New ProxyEntity()
                 Case "LWPOLYLINE" : e = New Polyline() With {.Closed = f(3) = "1"}
                 Case "INSERT" : e = New BlockReference(New Point3d(ReadPoint(f(4)).X, ReadPoint(f(4)).Y, 0), db.AddBlock(f(3)).ObjectId)
                 Case Else : Throw New InvalidDataException("Unknown record " & f(0))
@@ -76,7 +77,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 lines.Add(String.Join("|", "LAYER", layer.Name, layer.Color.ColorIndex, If(layer.IsPlottable, "1", "0")))
             Next
             For Each block In db.Blocks.Records.Select(Function(i) DirectCast(db.Open(i, False), BlockTableRecord)).Where(Function(b) Not b.IsLayout)
-                lines.Add("BLOCK|" & block.Name)
+                lines.Add("BLOCK|" & block.Name & If(block.DynamicBlock Is Nothing, "", "|" & block.DynamicBlock))
                 lines.AddRange(block.Entities().Select(AddressOf Format))
             Next
             For Each layout In db.Layouts.OrderBy(Function(l) l.TabOrder)

@@ -156,9 +156,9 @@ Friend Module Cad
         Return Acad.Application.DocumentManager
     End Function
 
-    ''' <summary>The drawing list of the dialog, a row each: number, file and status.</summary>
-    Function Rows(dialog As DWG_seperate2014.vallatro_Form1) As String()
-        Return Ui(Function() dialog.DataGridView1.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(
+    ''' <summary>The drawing list of the dialog (of either version), a row each: number, file and status.</summary>
+    Function Rows(dialog As Form) As String()
+        Return Ui(Function() dialog.Controls.OfType(Of DataGridView)().Single().Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(
                       Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) Convert.ToString(c.Value)))).ToArray())
     End Function
 

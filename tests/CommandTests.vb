@@ -82,8 +82,12 @@ Public Class CommandTests
         Cad.Command("BFF")
         Assert.Equal({"OK", "OK"}, Cad.Messages)
         Assert.Same(doc, Cad.DocumentManager().MdiActiveDocument)
-        Assert.Equal("._zoom _all" & vbLf & "._zoom _all" & vbLf, Cad.Output.ToString())
-        Assert.Equal(1100, view.Width)
+        Cad.Answers.Enqueue(TwoFrames("d.dwg"))
+        Cad.Ui(Sub() Call New DWG_seperate_space.C_test().BatchFiles())
+        Cad.Command("")
+        Assert.Equal({"OK", "OK", "OK"}, Cad.Messages)
+        Assert.Equal("", Cad.Output.ToString())
+        Assert.Equal(1, view.Width)
     End Sub
 
     <Fact>
@@ -119,5 +123,29 @@ Public Class CommandTests
         Assert.True(Cad.Ui(Function() C_test.plotWindow2(New Extents2d(0, 0, 420, 297), pdf)))
         Assert.Equal({"Device: DWG To PDF.pc3", "Media: ANSI_A_(8.50_x_11.00_Inches)", "Style sheet: ", "Plot type: Window", "Rotation: Degrees000",
                       "Layout: Model", "Window: (0,0)-(420,297)", Cad.Frame(0, 0, 420, 297), "LINE|DETAIL|256|40,60|380,250"}, File.ReadAllLines(pdf))
+        Assert.True(Cad.Ui(Function() DWG_seperate_space.C_test.plotWindow2(New Extents2d(500, 0, 920, 297), pdf)))
+        Assert.Equal({"Plot type: Window", "Rotation: Degrees000", "Layout: Model", "Window: (500,0)-(920,297)", Cad.Frame(500, 0, 920, 297), "LINE|DETAIL|256|560,100|860,100"},
+                     File.ReadAllLines(pdf).Skip(3))
+    End Sub
+
+    <Fact>
+    Public Sub APlotThatFailsOrFindsAnotherRunningSaysSoAndWritesNothing()
+        Cad.Open(TwoFrames("a.dwg"))
+        Dim window As New Extents2d(0, 0, 420, 297)
+        Dim pdf = Path.Combine(folder, "w.pdf")
+        Assert.False(Cad.Ui(Function() vallatro_plot.plotWindow(window, pdf, "DWG To PDF.pc3", "Letter", "acad.ctb")))
+        Assert.False(File.Exists(pdf))
+        PlotFactory.State = ProcessPlotState.BackgroundPlotInProgress
+        Try
+            Assert.False(Cad.Ui(Function() vallatro_plot.plotWindow(window, pdf, "DWG To PDF.pc3", "ISO_A3_(420.00_x_297.00_MM)", "acad.ctb")))
+            Assert.False(Cad.Ui(Function() C_test.plotWindow2(window, pdf)))
+            PlotFactory.State = ProcessPlotState.ForegroundPlotInProgress
+            Assert.False(Cad.Ui(Function() DWG_seperate_space.C_test.plotWindow2(window, pdf)))
+        Finally
+            PlotFactory.State = ProcessPlotState.NotPlotting
+        End Try
+        Assert.False(File.Exists(pdf))
+        Assert.True(Cad.Ui(Function() vallatro_plot.plotWindow(window, pdf, "DWG To PDF.pc3", "ISO_A3_(420.00_x_297.00_MM)", "acad.ctb")))
+        Assert.True(File.Exists(pdf))
     End Sub
 End Class

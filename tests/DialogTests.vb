@@ -136,7 +136,8 @@ Public Class DialogTests
 
     <Fact>
     Public Sub FrameMode2TakesTheInsertsOfTheBlocksListedInTheBlockDialog()
-        Cad.Open(ThreeFrames("a.dwg", "BLOCK|TK", Cad.Frame(0, 0, 420, 297), "LAYOUT|Model|0", "INSERT|0|256|TK|0,400", "INSERT|0|256|TK|1000,400"), "420,500")
+        Cad.Open(ThreeFrames("a.dwg", "BLOCK|TK", Cad.Frame(0, 0, 420, 297), "BLOCK|*U1|TK", Cad.Frame(0, 0, 420, 297), "LAYOUT|Model|0",
+                             "INSERT|0|256|TK|0,400", "INSERT|0|256|TK|1000,400", "INSERT|0|256|*U1|1500,400"), "1920,500")
         Dim dialog = Cad.SmPlot()
         Cad.Ui(Sub() dialog.Cbb_Seperate.SelectedIndex = 2)
         Cad.Later(Sub() dialog.LayerBlockSet.PerformClick())
@@ -174,7 +175,7 @@ Public Class DialogTests
         Dim dialog = Cad.SmPlot()
         SaveTo(dialog)
         Cad.Ui(Sub() dialog.ThisDWG.Checked = True)
-        For Each choice In {(dialog.rb_DWF, "a_1.DWF", "DWF6 ePlot.pc3"), (dialog.rb_JPG, "a_1.JPG", "PublishToWeb JPG.pc3"), (dialog.rb_PNG, "a_1.PDF", "PublishToWeb PNG.pc3")}
+        For Each choice In {(dialog.rb_DWF, "a_1.DWF", "DWF6 ePlot.pc3"), (dialog.rb_JPG, "a_1.JPG", "PublishToWeb JPG.pc3"), (dialog.rb_PNG, "a_1.PNG", "PublishToWeb PNG.pc3")}
             Cad.Ui(Sub()
                        choice.Item1.Checked = True
                        dialog.Cbb_plottor.SelectedIndex = 0
@@ -186,7 +187,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub DwgOutputWritesEachFrameAndMarksWhatBecameOfIt()
-        Dim drawing = ThreeFrames("a.dwg", "ProxyEntity|DETAIL|256|600,100|700,100")
+        Dim drawing = ThreeFrames("a.dwg", "ACAD_PROXY_ENTITY|DETAIL|256|600,100|700,100")
         Directory.CreateDirectory(Path.Combine(saveFolder, "a_3.dwg"))
         Cad.Open(drawing)
         SplitThisDrawing(Cad.SmPlot())
@@ -209,17 +210,18 @@ Public Class DialogTests
     <Fact>
     Public Sub TheListIsSplitInModelAndPaperSpaceWithAStatusEach()
         Cad.Open(ThreeFrames("a.dwg"))
-        Dim a = ThreeFrames("b.dwg", "LAYOUT|Sheet1|1", Cad.Frame(0, 0, 210, 297)), b = ThreeFrames("c.dwg", "LAYOUT|Empty|1")
+        Dim a = ThreeFrames("b.dwg", "LAYOUT|Sheet1|1", Cad.Frame(0, 0, 210, 297)), b = ThreeFrames("c.dwg", "LAYOUT|Empty|1"), gone = ThreeFrames("d.dwg")
         Dim dialog = Cad.SmPlot()
-        Cad.Answers.Enqueue("""" & a & """ """ & b & """")
+        Cad.Answers.Enqueue("""" & a & """ """ & b & """ """ & gone & """")
         Cad.Click(dialog.Add_DWG)
+        System.IO.File.Delete(gone)
         SaveTo(dialog)
         Cad.Ui(Sub()
                    dialog.rb_DWG.Checked = True
                    dialog.rb_both.Checked = True
                End Sub)
         Cad.Click(dialog.Start)
-        Assert.Equal({"1 " & a & " MOK.POK", "2 " & b & " MOK.PError"}, Cad.Rows(dialog))
+        Assert.Equal({"1 " & a & " MOK.POK", "2 " & b & " MOK.PError", "3 " & gone & " MError.PError"}, Cad.Rows(dialog))
         Assert.Equal({"b_1.dwg", "b_2.dwg", "b_3.dwg", "b_Sheet1_1.dwg", "c_1.dwg", "c_2.dwg", "c_3.dwg"},
                      Written())
         Assert.EndsWith("a.dwg", Cad.DocumentManager().MdiActiveDocument.Name)
@@ -289,6 +291,37 @@ Public Class DialogTests
         Assert.Equal({"请先选择打印机！", "请先选择打印样式！", "请先选择输出图幅！", "请先指定存储的文件夹！"}, Cad.Messages)
         Assert.False(vallatro_seperate.IsDoing)
         Assert.Empty(Cad.Marks())
+    End Sub
+
+    <Fact>
+    Public Sub TheOtherVersionsDialogRefusesADriveRootMarksADrawingItCannotOpenAndPlotsPng()
+        Cad.Open(ThreeFrames("a.dwg"))
+        Cad.Ui(Sub() Call New DWG_seperate_space.vallatro_Form1().doitCommand())
+        Dim dialog = DirectCast(DWG_seperate_space.vallatro_seperate.Maindlg, DWG_seperate_space.vallatro_Form1)
+        Cad.Answers.Enqueue("C:\")
+        Cad.Click(dialog.Add_dir)
+        Assert.Equal(1, Cad.Messages.Count)
+        Assert.StartsWith("处理整个逻辑盘中所有文件", Cad.Messages(0))
+        Dim b = ThreeFrames("b.dwg"), gone = ThreeFrames("c.dwg")
+        Cad.Answers.Enqueue("""" & b & """ """ & gone & """")
+        Cad.Click(dialog.Add_DWG)
+        System.IO.File.Delete(gone)
+        Directory.CreateDirectory(saveFolder)
+        Cad.Answers.Enqueue(saveFolder)
+        Cad.Click(dialog.AssignDir)
+        Cad.Ui(Sub() dialog.rb_DWG.Checked = True)
+        Cad.Click(dialog.Start)
+        Assert.Equal({"1 " & b & " MOK.", "2 " & gone & " MError."}, Cad.Rows(dialog))
+        Assert.Equal({"b_1.dwg", "b_2.dwg", "b_3.dwg"}, Written())
+        Cad.Ui(Sub()
+                   dialog.ThisDWG.Checked = True
+                   dialog.rb_PDF.Checked = True
+                   dialog.rb_PNG.Checked = True
+                   dialog.Cbb_plottor.SelectedIndex = 0
+               End Sub)
+        Cad.Click(dialog.Start)
+        Assert.Equal("Device: PublishToWeb PNG.pc3", System.IO.File.ReadAllLines(Path.Combine(saveFolder, "a_1.PNG"))(0))
+        Assert.Equal(3, DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count)
     End Sub
 
     <Fact>

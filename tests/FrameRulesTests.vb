@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports DWG_seperate2014
@@ -47,5 +48,45 @@ Public Class FrameRulesTests
         vallatro_seperate.RecBoard1(outer)
         vallatro_seperate.RecBoard1(apart)
         Assert.Equal({outer, apart}, vallatro_seperate.BoardXY.Take(vallatro_seperate.Boards).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AflBTakesOnlyBoxesThatDoNotOverlapAsApart()
+        Dim wide = Box(0, 0, 1000, 100), overlapping = Box(200, 0, 1200, 100), apart = Box(1100, 0, 2100, 100)
+        Assert.False(vallatro_seperate.AflB(wide, overlapping))
+        Assert.True(vallatro_seperate.AflB(wide, apart))
+        Assert.False(DWG_seperate_space.vallatro_seperate.AflB(wide, overlapping))
+        Assert.True(DWG_seperate_space.vallatro_seperate.AflB(wide, apart))
+    End Sub
+
+    <Fact>
+    Public Sub ReadBlockNamesSaysWhetherItLoadedTheSavedNames()
+        Cad.Open(Cad.Drawing(Path.Combine(Cad.NewFolder(), "a.dwg"), "LAYOUT|Model|0"))
+        DWG_seperate_space.vallatro_seperate.BlockNmaeS.Clear()
+        Assert.False(vallatro_seperate.ReadBlockNames())
+        vallatro_seperate.writeRegStr("BlockNames", "|TK|A")
+        Assert.True(vallatro_seperate.ReadBlockNames())
+        Assert.Equal({"TK", "A"}, vallatro_seperate.BlockNmaeS.Cast(Of String)())
+        Assert.True(DWG_seperate_space.vallatro_seperate.ReadBlockNames())
+        Assert.Equal({"TK", "A"}, DWG_seperate_space.vallatro_seperate.BlockNmaeS.Cast(Of String)())
+    End Sub
+
+    <Fact>
+    Public Sub FindBoardsFromSSKeepsOneBoxPerFramePastFiftyFrames()
+        Dim frames = Enumerable.Range(0, 60).Select(Function(n) Box(n * 500, 0, n * 500 + 420, 297)).ToArray()
+        Cad.Open(Cad.Drawing(Path.Combine(Cad.NewFolder(), "a.dwg"), frames.Select(Function(b) Cad.Frame(b.MinPoint.X, 0, b.MaxPoint.X, 297)).Prepend("LAYOUT|Model|0").ToArray()))
+        Dim ids As New ObjectIdCollection
+        Cad.Ui(Function() DWG_seperate_space.vallatro_seperate.FrenceWindow(ids))
+        Dim idArray = Enumerable.Range(0, ids.Count).Select(Function(i) ids(i)).ToArray()
+        Dim found As Extents3d() = Nothing
+        Cad.Ui(Sub() vallatro_seperate.FindBoardsFromSS(idArray, found))
+        Assert.Equal(frames, found)
+        Cad.Ui(Sub() vallatro_seperate.findBoardsXXX())
+        Assert.Equal(frames, vallatro_seperate.BoardXY.Take(vallatro_seperate.Boards))
+        found = Nothing
+        Cad.Ui(Sub() DWG_seperate_space.vallatro_seperate.FindBoardsFromSS(idArray, found))
+        Assert.Equal(frames, found)
+        Cad.Ui(Sub() DWG_seperate_space.vallatro_seperate.findBoardsXXX())
+        Assert.Equal(frames, DWG_seperate_space.vallatro_seperate.BoardXY.Take(DWG_seperate_space.vallatro_seperate.Boards))
     End Sub
 End Class

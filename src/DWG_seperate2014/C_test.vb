@@ -41,7 +41,9 @@ Public Class C_test
                 Dim dm As DocumentCollection = acapp.DocumentManager
                 Dim acDoc As Document = dm.Open(fn, False)
                 Using acLckDocument As DocumentLock = acDoc.LockDocument()
-                    acDoc.SendStringToExecute("._zoom _all", True, False, False)
+                    ' A string sent to the command line would run only after this command, once the
+                    ' drawing is closed, so the opened (active) drawing is zoomed here.
+                    Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ZoomAll()
 
                 End Using
 
@@ -59,8 +61,8 @@ Public Class C_test
     End Sub
 
     ''' <summary>
-    ''' Returns True whenever the transaction block completes, including when another plot was
-    ''' already running and nothing was plotted.
+    ''' Returns True whenever the transaction block completes; False when another plot was already
+    ''' running and nothing was plotted.
     ''' </summary>
     Public Shared Function plotWindow2(E2d As Extents2d, outFname As String) As Boolean
         Plotwindow2 = False
@@ -208,6 +210,7 @@ Public Class C_test
                 ' If the current plot status is not NotPlotting, inform
                 ' the user and abort 
                 MsgBox("正在打印中，请稍等...")
+                Exit Function
             End If
 
         End Using

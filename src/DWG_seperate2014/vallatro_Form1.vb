@@ -86,8 +86,8 @@ Public Class vallatro_Form1
         Err.Clear()
         On Error Resume Next
 
-        ' A two-character path such as "C:" is treated as a whole drive and refused.
-        If Len(fd) = 2 Then
+        ' A bare drive such as "C:" or "C:\" is treated as a whole drive and refused.
+        If Len(fd.TrimEnd("\"c)) = 2 Then
             ' The form is lowered around each message box so the box is not hidden behind a
             ' topmost form.
             vallatro_seperate.Maindlg.topmost = False
@@ -628,9 +628,7 @@ L0:
             Exit Sub
         End If
 
-        Me.Opacity = 0.5
         vallatro_seperate.IsDoing = True
-        Start.Cursor = Cursors.WaitCursor
         StopClicked = False
 
         Dim type_name As String
@@ -671,6 +669,9 @@ L0:
             Exit Sub
         End If
 
+        ' The form is dimmed, with a wait cursor on Start, only once the job really starts.
+        Me.Opacity = 0.5
+        Start.Cursor = Cursors.WaitCursor
         type_name = "PDF"
         If Me.rb_PDF.Checked Then
             type_name = "PDF"
@@ -680,6 +681,9 @@ L0:
         End If
         If Me.rb_JPG.Checked Then
             type_name = "JPG"
+        End If
+        If Me.rb_PNG.Checked Then
+            type_name = "PNG"
         End If
         If Me.rb_Real.Checked Then
             type_name = "REAL"
@@ -781,7 +785,14 @@ L0:
                         Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager
                         ' Open makes this drawing the active document, which LayoutList and the
                         ' later zoom and TILEMODE calls act on.
+                        Err.Clear()
                         Dim acDoc As Document = docMgr.Open(str_tmp, False)
+                        ' A drawing that cannot be opened gets the failure status of each space asked
+                        ' for; the job must not run on the drawing that stays active.
+                        If Err.Number <> 0 Then
+                            DataGridView1.Rows(j).Cells(2).Value = If(RB_PS.Checked, "", "MError.") & If(RB_ms.Checked, "", "PError")
+                            Continue For
+                        End If
 
                         Dim retVal_t As Boolean = False
                         Dim DWG_Name As String
@@ -1007,8 +1018,9 @@ L0:
     End Sub
 
     Private Sub BlockSet()
-        Dim BlockSelect As New vallatro_Form2()
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(BlockSelect)
+        Using BlockSelect As New vallatro_Form2()
+            Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(BlockSelect)
+        End Using
     End Sub
 
     Private Sub BtStop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtStop.Click

@@ -74,7 +74,9 @@ Partial Public Class vallatro_Form2
                 MsgBox("选中不是一个图块")
             Else
                 Dim CurrBlkRef As BlockReference = TmpEnt
-                Dim CurrBtr As BlockTableRecord = AcTr.GetObject(CurrBlkRef.BlockTableRecord, OpenMode.ForRead)
+                ' A changed dynamic block is inserted as an anonymous block; the name kept is that of
+                ' the dynamic block.
+                Dim CurrBtr As BlockTableRecord = AcTr.GetObject(CurrBlkRef.DynamicBlockTableRecord, OpenMode.ForRead)
                 Dim CurrBlkName As String = CurrBtr.Name
                 If Not BlockNmaeS.Contains(CurrBlkName) Then
                     BlockNmaeS.Add(CurrBlkName)

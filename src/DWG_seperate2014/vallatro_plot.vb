@@ -21,12 +21,12 @@ Public Module vallatro_plot
     Public CanonicalMedlist As Specialized.StringCollection
 
     ''' <summary>
-    ''' Plots window E2d of the current layout to file outFname. With Resume Next, True only means
-    ''' the end was reached, not that each step succeeded.
+    ''' Plots window E2d of the current layout to file outFname. True once the sheet is plotted;
+    ''' False when a step fails or another plot is running, and then nothing more is done.
     ''' </summary>
     Public Function plotWindow(ByVal E2d As Extents2d, ByVal outFname As String, ByVal plottor As String, ByVal plotsize As String, ByVal plotstyle As String) As Boolean
         Err.Clear()
-        On Error Resume Next
+        On Error GoTo PlotFailed
 
         plotWindow = False
         Dim acDoc As Document
@@ -76,6 +76,9 @@ Public Module vallatro_plot
             acPlSetVdr.SetPlotCentered(acPlSet, True)
 
             '按窗口中的偏转正确放置plotrotation
+            ' NeedRotate reads the media bounds of the current plot configuration, so that is made
+            ' the requested plotter first.
+            PlotConfigManager.SetCurrentConfig(plottor)
             If NeedRotate(E2d, plotsize) Then
                 acPlSetVdr.SetPlotRotation(acPlSet, PlotRotation.Degrees090)
             Else
@@ -106,7 +109,7 @@ Public Module vallatro_plot
                 ' and is left at 0 afterwards.
                 System.Threading.Thread.Sleep(10)
             End While
-            ' In any other state nothing is plotted, yet the function still returns True.
+            ' In any other state nothing is plotted, and the function returns False.
             If (PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting) Then
                 Using acPlEng As PlotEngine = PlotFactory.CreatePublishEngine()
 
@@ -172,17 +175,20 @@ Public Module vallatro_plot
                     End Using
 
                 End Using
+            Else
+                Exit Function
             End If
 
         End Using
         plotWindow = True
 
+PlotFailed:
     End Function
 
     ''' <summary>
     ''' Returns True when the window and the printable area differ in orientation. Media bounds come
-    ''' from PlotConfigManager.CurrentConfig, not from plottor. For example, printable 287 x 200
-    ''' with window 100 x 300 gives True; a square side never rotates.
+    ''' from PlotConfigManager.CurrentConfig, which plotWindow sets to its plotter. For example,
+    ''' printable 287 x 200 with window 100 x 300 gives True; a square side never rotates.
     ''' </summary>
     Private Function NeedRotate(ByVal E2d As Extents2d, ByVal plotsize As String) As Boolean
         NeedRotate = False

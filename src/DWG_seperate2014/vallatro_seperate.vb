@@ -196,7 +196,7 @@ Module vallatro_seperate
                 ' origin point, and later entities are added to that.
                 outBox.Set(New Point3d(0.0, 0.0, 0.0), New Point3d(0.0, 0.0, 0.0))
             Finally
-
+                myt.Dispose()
             End Try
         Next
         Return outBox
@@ -340,7 +340,7 @@ Module vallatro_seperate
         Err.Clear()
         On Error Resume Next
         Dim ed As Autodesk.AutoCAD.EditorInput.Editor = Application.DocumentManager.MdiActiveDocument.Editor
-        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(0, "ProxyEntity")}
+        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(0, "ACAD_PROXY_ENTITY")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectWindow(aBox.MinPoint, aBox.MaxPoint, sfw)
         ' Only an Error status is treated as finding no proxies.
@@ -366,7 +366,7 @@ Module vallatro_seperate
         Dim localDb As Database = Application.DocumentManager.MdiActiveDocument.Database
         ' This is a full window selection, so entities that cross the frame border are not copied.
         ' Entities matched by the proxy filter are excluded.
-        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(-4, "<NOT"), New TypedValue(0, "ProxyEntity"), New TypedValue(-4, "NOT>")}
+        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(-4, "<NOT"), New TypedValue(0, "ACAD_PROXY_ENTITY"), New TypedValue(-4, "NOT>")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectWindow(aBox.MinPoint, aBox.MaxPoint, sfw)
 
@@ -383,11 +383,11 @@ Module vallatro_seperate
             For ind = 0 To count - 1
                 idc.Add(ss.GetObjectIds()(ind))
             Next
-            Dim tmpDB As New Database
             ' The frame's lower-left corner becomes the base point of the new drawing.
-            tmpDB = localDb.Wblock(idc, aBox.MinPoint)
-            ' AC1015 writes the file in the AutoCAD 2000 DWG format.
-            tmpDB.SaveAs(blkname, DwgVersion.AC1015)
+            Using tmpDB As Database = localDb.Wblock(idc, aBox.MinPoint)
+                ' AC1015 writes the file in the AutoCAD 2000 DWG format.
+                tmpDB.SaveAs(blkname, DwgVersion.AC1015)
+            End Using
             If bProxy Then
                 AddLightweightPolyline(aBox, 2)
                 ed.WriteMessage("图纸" & blkname & "成功保存。黄色标记的图纸包含不能复制的代理实体，请注意！" + vbCrLf)
@@ -582,7 +582,7 @@ Module vallatro_seperate
         If noBoards > 255 Or noBoards <= 0 Then
             Exit Sub
         End If
-        For indx = 0 To noBoards
+        For indx = 0 To noBoards - 1
             outEx = CalBoundingBox(oIdArray(indx))
             RecBoard1(outEx)
         Next
@@ -627,7 +627,7 @@ Module vallatro_seperate
         If noBoards > 255 Or noBoards <= 0 Then
             Exit Sub
         End If
-        For indx = 0 To noBoards
+        For indx = 0 To noBoards - 1
             outEx = CalBoundingBox(oIdArray(indx))
             RecBoard(outEx)
         Next
@@ -703,6 +703,9 @@ Module vallatro_seperate
                     Case "JPG"
                         AddLightweightPolyline(BoardXY(ii), 1)
                         plotWindow(tmpExts, savePath & fname & "_" & CStr(ii + 1) & ".JPG", plottor, plotsize, plotstyle)
+                    Case "PNG"
+                        AddLightweightPolyline(BoardXY(ii), 1)
+                        plotWindow(tmpExts, savePath & fname & "_" & CStr(ii + 1) & ".PNG", plottor, plotsize, plotstyle)
                     Case "REAL"
                         AddLightweightPolyline(BoardXY(ii), 1)
                         ' REAL passes no file name.
@@ -848,7 +851,7 @@ Module vallatro_seperate
     End Function
 
     '//判断指定窗口是窗口A是否与窗口B相离
-    '//当两个窗口的中心点距离不小于它们宽度的平均值或高度的平均值时认定相离
+    '//当两个窗口的中心点在X向的距离不小于它们宽度的平均值，或在Y向的距离不小于高度的平均值时认定相离
     Public Function AflB(aBox As Extents3d, bBox As Extents3d) As Boolean
         Err.Clear()
         On Error Resume Next
@@ -860,9 +863,9 @@ Module vallatro_seperate
         Dim tmpPoint1 As Point2d = New Point2d((aBox.MinPoint.X + aBox.MaxPoint.X) / 2, (aBox.MaxPoint.Y + aBox.MinPoint.Y) / 2)
         Dim tmpPoint2 As Point2d = New Point2d((bBox.MinPoint.X + bBox.MaxPoint.X) / 2, (bBox.MaxPoint.Y + bBox.MinPoint.Y) / 2)
         ac = tmpPoint1.GetDistanceTo(tmpPoint2)
-        ' Either condition is enough. Example: two 420 x 297 boxes whose centres are 500 apart are
-        ' apart, because 500 >= (420 + 420) / 2.
-        If ac >= (ax + bx) / 2 Or ac >= (ay + by) / 2 Then Return True
+        ' Either condition is enough. Example: two 420 x 297 boxes whose centres are 500 apart along
+        ' X are apart, because 500 >= (420 + 420) / 2.
+        If Math.Abs(tmpPoint1.X - tmpPoint2.X) >= (ax + bx) / 2 Or Math.Abs(tmpPoint1.Y - tmpPoint2.Y) >= (ay + by) / 2 Then Return True
         Return False
     End Function
 
@@ -871,7 +874,8 @@ Module vallatro_seperate
 
     Public Sub FindBoardsFromSS(idarray() As ObjectId, ByRef outBox() As Extents3d)
         Dim maxBox As Integer = 50
-        Dim boardNumber As Integer = 0
+        ' The index of the last group; the seed below makes it 0.
+        Dim boardNumber As Integer = -1
         Dim yBoxFlag(maxBox) As boxFlag
 
         Dim db As Database = Application.DocumentManager.MdiActiveDocument.Database
@@ -923,9 +927,9 @@ Module vallatro_seperate
                 ' A new group is opened only when the entity is apart from every group checked.
                 If AflastBt Then
                     boardNumber = boardNumber + 1
-                    If boardNumber > maxBox + 1 Then
+                    If boardNumber > maxBox Then
                         maxBox = maxBox + 50
-                        ReDim yBoxFlag(maxBox)
+                        ReDim Preserve yBoxFlag(maxBox)
                     End If
                     yBoxFlag(boardNumber).acExts.Set(outExt.MinPoint, outExt.MaxPoint)
                 End If
@@ -935,7 +939,8 @@ Module vallatro_seperate
         Next
 
         Dim jud As Integer = 0
-        ' The count of groups left is boardNumber less the groups flagged unused.
+        ' ReDim takes an upper bound: boardNumber less the groups flagged unused gives one slot for
+        ' each group left.
         For k = 0 To boardNumber
             If yBoxFlag(k).flagNoUse Then
                 jud = jud - 1
@@ -959,7 +964,7 @@ Module vallatro_seperate
 
     Public Sub FindBoardsFromSS(oIdCollection As ObjectIdCollection)
         Dim maxBox As Integer = 50
-        Dim boardNumber As Integer = 0
+        Dim boardNumber As Integer = -1
         Dim yBoxFlag(maxBox) As boxFlag
 
         Dim db As Database = Application.DocumentManager.MdiActiveDocument.Database
@@ -1006,9 +1011,9 @@ Module vallatro_seperate
                 Next
                 If AflastBt Then
                     boardNumber = boardNumber + 1
-                    If boardNumber > maxBox + 1 Then
+                    If boardNumber > maxBox Then
                         maxBox = maxBox + 50
-                        ReDim yBoxFlag(maxBox)
+                        ReDim Preserve yBoxFlag(maxBox)
                     End If
                     yBoxFlag(boardNumber).acExts.Set(outExt.MinPoint, outExt.MaxPoint)
                 End If
@@ -1023,11 +1028,12 @@ Module vallatro_seperate
                 jud = jud - 1
             End If
         Next
-        Boards = jud + boardNumber
+        Boards = jud + boardNumber + 1
         j = 0
         For k = 0 To boardNumber
             If yBoxFlag(k).flagNoUse = False Then
-                If i > 254 Then Exit Sub
+                ' BoardXY keeps at most 255 boards, the limit of FindBoards1 and FindBoards2.
+                If j > 254 Then Boards = j : Exit Sub
                 BoardXY(j).Set(yBoxFlag(k).acExts.MinPoint, yBoxFlag(k).acExts.MaxPoint)
                 j += 1
             End If
@@ -1100,10 +1106,12 @@ Module vallatro_seperate
     Public Function readRegStr(ByVal item As String) As String
         Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         Try
-            Dim ouKey As Microsoft.Win32.RegistryKey = myReg.OpenSubKey("SOFTWARE")
-            ' A missing key or value is caught, and an empty string is returned.
-            Dim inKey As Microsoft.Win32.RegistryKey = ouKey.OpenSubKey("VALLATRO_SP")
-            Return CStr(inKey.GetValue(item))
+            Using ouKey As Microsoft.Win32.RegistryKey = myReg.OpenSubKey("SOFTWARE")
+                ' A missing key or value is caught, and an empty string is returned.
+                Using inKey As Microsoft.Win32.RegistryKey = ouKey.OpenSubKey("VALLATRO_SP")
+                    Return CStr(inKey.GetValue(item))
+                End Using
+            End Using
         Catch
             Return ""
         Finally
@@ -1138,6 +1146,7 @@ Module vallatro_seperate
             tmp = tmpStr1(i)
             If tmp <> "" Then BlockNmaeS.Add(tmp)
         Next
+        Return True
     End Function
 
     '//对已经选择到的图块按文字从左到右排序

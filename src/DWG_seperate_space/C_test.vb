@@ -36,9 +36,9 @@ Public Class C_test
                 Dim dm As DocumentCollection = Application.DocumentManager
                 Dim db As Document = dm.Open(_fileName, False)
                 Using doclock As DocumentLock = db.LockDocument()
-                    ' The leading "._" runs the built-in English command name even if ZOOM has
-                    ' been redefined.
-                    db.SendStringToExecute("._zoom _all", True, False, False)
+                    ' A string sent to the command line would run only after this command, once the
+                    ' drawing is closed, so the opened (active) drawing is zoomed here.
+                    Application.AcadApplication.ZoomAll()
 
                 End Using
                 MsgBox("OK")
@@ -49,8 +49,8 @@ Public Class C_test
     End Sub
 
     ''' <summary>
-    ''' Returns True whenever no exception is raised, including when the plot state was not
-    ''' NotPlotting and nothing was plotted.
+    ''' Returns True whenever no exception is raised; False when the plot state was not NotPlotting
+    ''' and nothing was plotted.
     ''' </summary>
     Shared Function plotWindow2(ByVal E2d As Extents2d, ByVal outFname As String) As Boolean
 
@@ -74,7 +74,7 @@ Public Class C_test
 
             Dim psv As PlotSettingsValidator = PlotSettingsValidator.Current
             psv.SetPlotType(ps, Autodesk.AutoCAD.DatabaseServices.
-                          PlotType.Extents)
+                          PlotType.Window)
             psv.SetPlotWindowArea(ps, E2d)         '沿用上面设置的图块范围
             psv.SetUseStandardScale(ps, True)      'UsStandardScale和StdScale属性为布局打印的指定设置1:1
             psv.SetStdScaleType(ps, StdScaleType.StdScale1To1)
@@ -136,6 +136,8 @@ Public Class C_test
                         pe.EndPlot(Nothing)
                     End Using
                 End Using
+            Else
+                Exit Function
             End If
         End Using
 

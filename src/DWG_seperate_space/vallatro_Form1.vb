@@ -11,7 +11,7 @@ Namespace DWG_seperate_space
 Public Class vallatro_Form1
     Private FILE_total As Integer
     ''' <summary>
-    ''' Indices 0..1024. add_a_file fills from 1; add_a_fileByDir fills from 0 by grid row.
+    ''' Indices 0..1024, filled from 1 up to FILE_total by add_a_file and add_a_fileByDir alike.
     ''' </summary>
     Private DWGfilenames(1024) As String
     Private DWGSubDir(1024) As String
@@ -73,8 +73,8 @@ Public Class vallatro_Form1
         Dim spth, fld As Object
         Dim myFileName As String
 
-        ' A two-character path such as "C:" is a bare drive and is refused.
-        If Len(fd) = 2 Then
+        ' A bare drive such as "C:" or "C:\" is refused.
+        If Len(fd.TrimEnd("\"c)) = 2 Then
             ' TopMost is dropped around each MsgBox so the box is not hidden behind the form.
             Maindlg.topmost = False
             MsgBox("处理整个逻辑盘中所有文件，将可能耗费极长时间，暂不建议！" + vbCrLf + vbCrLf + "请重新选择下一层文件夹.")
@@ -225,7 +225,7 @@ Public Class vallatro_Form1
         End If
         If fn <> "" Then
             FILE_total = FILE_total + 1
-            DWGfilenames(FILE_total - 1) = fn
+            DWGfilenames(FILE_total) = fn
             DataGridView1.Rows.Add()
             DataGridView1.Rows(FILE_total - 1).Cells(0).Value = FILE_total
             DataGridView1.Rows(FILE_total - 1).Cells(1).Value = fn
@@ -484,10 +484,7 @@ Public Class vallatro_Form1
 
             Exit Sub
         End If
-        ' Half opacity marks a running job; a click on the form restores it.
-        Me.Opacity = 0.5
         IsDoing = True
-        Start.Cursor = Cursors.WaitCursor
         StopClicked = False
         Dim nt As Integer
         If Not rb_DWG.Checked Then
@@ -520,10 +517,14 @@ Public Class vallatro_Form1
             IsDoing = False
             Exit Sub
         End If
+        ' Half opacity marks a running job; a click on the form restores it.
+        Me.Opacity = 0.5
+        Start.Cursor = Cursors.WaitCursor
         Dim plottertype As String = "PDF"
         If rb_PDF.Checked Then plottertype = "PDF"
         If rb_DWF.Checked Then plottertype = "DWF"
         If rb_JPG.Checked Then plottertype = "JPG"
+        If rb_PNG.Checked Then plottertype = "PNG"
         If rb_Real.Checked Then plottertype = "REAL"
         If rb_DWG.Checked Then plottertype = "DWG"
 
@@ -596,7 +597,14 @@ Public Class vallatro_Form1
                     ' Only rows with an empty status are processed, so pressing Start again skips
                     ' files already marked.
                     If DataGridView1.Rows(nt).Cells(2).Value = "" Then
+                        Err.Clear()
                         ACADdoc = AcadBase.ApplicationServices.Application.DocumentManager.Open(filename, False)
+                        ' A drawing that cannot be opened gets the failure status of each space asked
+                        ' for; the job must not run on the drawing that stays active.
+                        If Err.Number <> 0 Then
+                            DataGridView1.Rows(nt).Cells(2).Value = If(RB_PS.Checked, "", "MError.") & If(RB_ms.Checked, "", "PError")
+                            Continue For
+                        End If
                         Dim paser As Boolean = False
                         Dim oldfilenameD As String = AskDwgNameWithNoPath()
                         Dim LayoutLists As Specialized.StringCollection
@@ -650,7 +658,7 @@ Public Class vallatro_Form1
                     End If
                 End If
             Next
-            oIdC_MarkSquar = Nothing
+            oIdC_MarkSquar = New ObjectIdCollection
             Start.Visible = True
             BtStop.Visible = False
         End If

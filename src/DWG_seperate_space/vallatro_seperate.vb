@@ -60,6 +60,7 @@ Partial Module vallatro_seperate
                    Using trans As Transaction = tm.StartTransaction
                      acE = tm.GetObject(oIdC_MarkSquar(i), OpenMode.ForWrite, False)
                      acE.Erase(True)
+                     trans.Commit()
                    end using
                     
                 Next
@@ -205,7 +206,7 @@ Partial Module vallatro_seperate
             Catch ex As System.Exception
                 acExts.Set(New Point3d(0, 0, 0), New Point3d(0, 0, 0))
             Finally
-
+                acTrans.Dispose()
             End Try
         Next
         CalBoundingBox2 = acExts
@@ -333,7 +334,7 @@ Partial Module vallatro_seperate
 
         Dim acSSet As SelectionSet
         Dim acSelFtype(0) As TypedValue
-        acSelFtype(0) = New TypedValue(DxfCode.Start, "ProxyEntity")
+        acSelFtype(0) = New TypedValue(DxfCode.Start, "ACAD_PROXY_ENTITY")
 
         Dim acSelFilter As SelectionFilter = New SelectionFilter(acSelFtype)
         ' Window selection, so only proxies lying wholly inside the box count.
@@ -365,7 +366,7 @@ Partial Module vallatro_seperate
         ' colour can warn about them.
         Dim acSelFtype(2) As TypedValue
         acSelFtype(0) = New TypedValue(DxfCode.Operator, "<NOT")
-        acSelFtype(1) = New TypedValue(DxfCode.Start, "ProxyEntity")
+        acSelFtype(1) = New TypedValue(DxfCode.Start, "ACAD_PROXY_ENTITY")
         acSelFtype(2) = New TypedValue(DxfCode.Operator, "NOT>")
         Dim acSelFilter As SelectionFilter = New SelectionFilter(acSelFtype)
         acSSPrompt = ed.SelectWindow(aBox.MinPoint, aBox.MaxPoint, acSelFilter)
@@ -389,13 +390,13 @@ Partial Module vallatro_seperate
                 acObjIdColl.Add(acSSet.GetObjectIds(i))
             Next
 
-            Dim db1 As New Database
             ' The frame's lower-left corner is used as the base point of the new drawing.
-            db1 = db.Wblock(acObjIdColl, aBox.MinPoint)
+            Using db1 As Database = db.Wblock(acObjIdColl, aBox.MinPoint)
 
 
-            ' Saved in the AutoCAD 2000 DWG format (AC1015).
-            db1.SaveAs(blkname, DwgVersion.AC1015)
+                ' Saved in the AutoCAD 2000 DWG format (AC1015).
+                db1.SaveAs(blkname, DwgVersion.AC1015)
+            End Using
             If bHasProxy Then
                 ' Mark colours: 2 (yellow) means saved with proxies left out, 3 (green) means
                 ' saved, and 1 (red) means the save failed.
@@ -615,7 +616,7 @@ Partial Module vallatro_seperate
             Exit Sub
         End If
 
-        For i As Integer = 0 To n
+        For i As Integer = 0 To n - 1
 
             outE = CalBoundingBox(ids(i))
             RecBoard1(outE)
@@ -669,7 +670,7 @@ Partial Module vallatro_seperate
             Exit Sub
         End If
 
-        For i As Integer = 0 To n
+        For i As Integer = 0 To n - 1
 
             outE = CalBoundingBox(ids(i))
             RecBoard(outE)
@@ -697,7 +698,7 @@ Partial Module vallatro_seperate
         Err.Clear()
         On Error Resume Next
         'FindBoardsMode  图框选择模式 0-图框 1-图层 2-块名列表
-        'job  "DWG" "PDF" "DWF" "JPG" "REAL"
+        'job  "DWG" "PDF" "DWF" "JPG" "PNG" "REAL"
         'savePath  存盘目录
         'plottor 打印机名
         ' plotsize
@@ -749,6 +750,9 @@ Partial Module vallatro_seperate
                     Case "JPG"
                         AddLightweightPolyline(BoardXY(i), 1)
                         vallatro_plot.plotWindow(acExtsX, savePath & fname & "_" & i + 1 & ".JPG", plottor, plotsize, plotstyle)
+                    Case "PNG"
+                        AddLightweightPolyline(BoardXY(i), 1)
+                        vallatro_plot.plotWindow(acExtsX, savePath & fname & "_" & i + 1 & ".PNG", plottor, plotsize, plotstyle)
                     Case "REAL"
                         AddLightweightPolyline(BoardXY(i), 1)
                         ' REAL passes Nothing in place of a file name. The other plot jobs differ
@@ -936,11 +940,10 @@ Partial Module vallatro_seperate
         P1 = New Point2d((aBox.MinPoint.X + aBox.MaxPoint.X) / 2, (aBox.MaxPoint.Y + aBox.MinPoint.Y) / 2)
         P2 = New Point2d((bBox.MinPoint.X + bBox.MaxPoint.X) / 2, (bBox.MaxPoint.Y + bBox.MinPoint.Y) / 2)
         d = P1.GetDistanceTo(P2)
-        ' Compares the distance between centres with half the summed widths or heights. Two 100 by
-        ' 100 boxes with centres 100 apart give d = 100 and count as apart. Since d is a
-        ' straight-line distance, a diagonal offset reaches the limit sooner than a purely
-        ' horizontal or vertical one.
-        If d >= (W1 + W2) / 2 Or d >= (H1 + H2) / 2 Then
+        ' Apart when the centres lie at least half the summed widths apart along X, or half the
+        ' summed heights apart along Y. Two 100 by 100 boxes with centres 100 apart along X count
+        ' as apart; two 1000 by 100 boxes with centres 200 apart along X overlap.
+        If Math.Abs(P1.X - P2.X) >= (W1 + W2) / 2 Or Math.Abs(P1.Y - P2.Y) >= (H1 + H2) / 2 Then
             AflB = True
         End If
     End Function
@@ -948,7 +951,8 @@ Partial Module vallatro_seperate
     Public Sub FindBoardsFromSS(idarray() As ObjectId, ByRef outBox() As Extents3d)
         Dim n1 As Integer = 50
         Dim BoardXY1(n1) As boxFlag
-        Dim i1 As Integer = 0
+        ' The index of the last box; the seed below makes it 0.
+        Dim i1 As Integer = -1
 
         Dim db As Database = Application.DocumentManager.MdiActiveDocument.Database
         Dim acEnt As Entity
@@ -1041,7 +1045,7 @@ Partial Module vallatro_seperate
 
         Dim n1 As Integer = 50
         Dim BoardXY1(n1) As boxFlag
-        Dim i1 As Integer = 0
+        Dim i1 As Integer = -1
 
         Dim db As Database = Application.DocumentManager.MdiActiveDocument.Database
         Dim acEnt As Entity
@@ -1109,13 +1113,14 @@ Partial Module vallatro_seperate
                 TmpNoUse = TmpNoUse - 1
             End If
         Next
-        vallatro_seperate.Boards = TmpNoUse + i1
+        vallatro_seperate.Boards = TmpNoUse + i1 + 1
 
         Dim j As Integer
         j = 0
         For e = 0 To i1
             If BoardXY1(e).flagNoUse = False Then
-                If i > 254 Then Exit Sub
+                ' BoardXY keeps at most 255 boards, the limit of FindBoards1 and FindBoards2.
+                If j > 254 Then vallatro_seperate.Boards = j : Exit Sub
                 vallatro_seperate.BoardXY(j).Set(BoardXY1(e).acExts.MinPoint, BoardXY1(e).acExts.MaxPoint)
                 j = j + 1
             End If
@@ -1193,11 +1198,13 @@ Partial Module vallatro_seperate
 
         Try
 
-            Dim reg1 As Microsoft.Win32.RegistryKey = reg.OpenSubKey("SOFTWARE")
-            Dim reg2 As Microsoft.Win32.RegistryKey = reg1.OpenSubKey("VALLATRO_SP")
-            ' A missing key throws on the null key and returns an empty string. A missing value
-            ' yields Nothing, which VB compares equal to an empty string.
-            readRegStr = reg2.GetValue(item)
+            Using reg1 As Microsoft.Win32.RegistryKey = reg.OpenSubKey("SOFTWARE")
+                Using reg2 As Microsoft.Win32.RegistryKey = reg1.OpenSubKey("VALLATRO_SP")
+                    ' A missing key throws on the null key and returns an empty string. A missing
+                    ' value yields Nothing, which VB compares equal to an empty string.
+                    readRegStr = reg2.GetValue(item)
+                End Using
+            End Using
         Catch
             readRegStr = ""
         End Try
@@ -1243,6 +1250,7 @@ Partial Module vallatro_seperate
                 BlockNmaeS.Add(tmpstr)
             End If
         Next
+        ReadBlockNames = True
 
 
 
