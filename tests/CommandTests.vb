@@ -29,9 +29,10 @@ Public Class CommandTests
             Assert.Equal(0, standIn.ExitCode)
         End Using
         Cad.Open(TwoFrames("a.dwg"))
+        Dim otherMarks = DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count
         Cad.Command("fg")
         Assert.Equal(2, Cad.Marks().Length)
-        Assert.Equal(0, DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count)
+        Assert.Equal(otherMarks, DWG_seperate_space.vallatro_seperate.oIdC_MarkSquar.Count)
     End Sub
 
     <Fact>
