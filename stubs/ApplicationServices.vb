@@ -112,11 +112,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return New DocumentLock()
         End Function
 
-        ''' <summary>Hands the string to the command line, which runs it when the current command ends.</summary>
-        Public Sub SendStringToExecute(command As String, activate As Boolean, wrapUpInactiveDoc As Boolean, echoCommand As Boolean)
-            CommandLine.Send(command)
-        End Sub
-
         ''' <summary>Closes the drawing without saving it.</summary>
         Public Sub CloseAndDiscard()
             Application.DocumentManager.Close(Me)

@@ -17,7 +17,6 @@ Public NotInheritable Class CommandLine
     Public Shared Property Out As TextWriter = Console.Out
     Public Shared Property [In] As TextReader = Console.In
     Private Shared commands As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
-    Private Shared ReadOnly sent As New Queue(Of String)
 
     ''' <summary>
     ''' Registers the CommandMethod commands of the plug-in's public classes, or, where the assembly
@@ -38,19 +37,12 @@ Public NotInheritable Class CommandLine
         commands = found
     End Sub
 
-    ''' <summary>Runs a typed line, then the strings that were sent to the command line meanwhile.</summary>
+    ''' <summary>
+    ''' Runs a typed line. As in AutoCAD, a space ends a word: each word is a command, or the option
+    ''' of the ZOOM before it.
+    ''' </summary>
     Public Shared Sub Execute(line As String)
-        RunWords(line)
-        Do While sent.Count > 0
-            Dim text = sent.Dequeue()
-            Out.WriteLine(text)
-            RunWords(text)
-        Loop
-    End Sub
-
-    ''' <summary>As in AutoCAD, a space ends a word: each word is a command, or the option of the ZOOM before it.</summary>
-    Private Shared Sub RunWords(text As String)
-        Dim words As New Queue(Of String)(text.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries).Select(Function(w) w.TrimStart("."c, "_"c)))
+        Dim words As New Queue(Of String)(line.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries).Select(Function(w) w.TrimStart("."c, "_"c)))
         Do While words.Count > 0
             Dim name = words.Dequeue()
             If name.Equals("ZOOM", StringComparison.OrdinalIgnoreCase) Then
@@ -61,17 +53,13 @@ Public NotInheritable Class CommandLine
         Loop
     End Sub
 
-    ''' <summary>The host's own ZOOM, with the options that the plug-in sends: All or Extents shows the extents of the active drawing.</summary>
+    ''' <summary>The host's own ZOOM: All or Extents shows the extents of the active drawing.</summary>
     Private Shared Sub Zoom(value As String)
         If value.Equals("ALL", StringComparison.OrdinalIgnoreCase) OrElse value.Equals("EXTENTS", StringComparison.OrdinalIgnoreCase) Then
             CType(Application.AcadApplication, Autodesk.AutoCAD.Interop.AcadApplication).ZoomExtents()
         Else
             Out.WriteLine("ZOOM takes All or Extents.")
         End If
-    End Sub
-
-    Friend Shared Sub Send(text As String)
-        sent.Enqueue(text)
     End Sub
 
     ''' <summary>A command runs on an instance of its class kept for the active drawing, as AutoCAD keeps one.</summary>

@@ -85,7 +85,6 @@ Public Class CommandTests
         Assert.Same(doc, Cad.DocumentManager().MdiActiveDocument)
         Cad.Answers.Enqueue(TwoFrames("d.dwg"))
         Cad.Ui(Sub() Call New DWG_seperate_space.C_test().BatchFiles())
-        Cad.Command("")
         Assert.Equal({"OK", "OK", "OK"}, Cad.Messages)
         Assert.Equal("", Cad.Output.ToString())
         Assert.Equal(1, view.Width)

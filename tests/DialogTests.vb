@@ -15,16 +15,16 @@ Public Class DialogTests
         Return Cad.Ui(Function() box.Items.Cast(Of String)().ToArray())
     End Function
 
-    ''' <summary>Picks the save folder in the folder dialog.</summary>
-    Private Sub SaveTo(dialog As vallatro_Form1)
+    ''' <summary>Picks the save folder in the folder dialog that the dialog's AssignDir button opens.</summary>
+    Private Sub SaveTo(assignDir As Button)
         Directory.CreateDirectory(saveFolder)
         Cad.Answers.Enqueue(saveFolder)
-        Cad.Click(dialog.AssignDir)
+        Cad.Click(assignDir)
     End Sub
 
     ''' <summary>Picks DWG output for the current drawing, and starts.</summary>
     Private Sub SplitThisDrawing(dialog As vallatro_Form1)
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub()
                    dialog.rb_DWG.Checked = True
                    dialog.ThisDWG.Checked = True
@@ -113,7 +113,7 @@ Public Class DialogTests
     Public Sub SaveFolderIsRememberedAndStartWaitsForDrawingsAndAFolder()
         Cad.Open(ThreeFrames("a.dwg"))
         Dim dialog = Cad.SmPlot()
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Assert.Equal(saveFolder & "\", Cad.Ui(Function() dialog.path_save.Text))
         Assert.Equal(saveFolder & "\", vallatro_seperate.readRegStr("LastPath"))
         Assert.False(Cad.Ui(Function() dialog.Start.Enabled))
@@ -158,7 +158,7 @@ Public Class DialogTests
         Cad.Open(Cad.Drawing(Path.Combine(folder, "a.dwg"), "LAYOUT|Model|0", Cad.Frame(0, 0, 420, 297), "LINE|DETAIL|256|10,10|20,10",
                              Cad.Frame(500, 0, 710, 297), "LINE|DETAIL|256|510,10|520,10"))
         Dim dialog = Cad.SmPlot()
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub() dialog.ThisDWG.Checked = True)
         Cad.Click(dialog.Start)
         Assert.Equal({"Device: DWG To PDF.pc3", "Media: ISO_A1_(841.00_x_594.00_MM)", "Style sheet: monochrome.ctb", "Plot type: Window",
@@ -173,7 +173,7 @@ Public Class DialogTests
     Public Sub DwfJpgAndPngPlotThroughTheirPlotters()
         Cad.Open(ThreeFrames("a.dwg"))
         Dim dialog = Cad.SmPlot()
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub() dialog.ThisDWG.Checked = True)
         For Each choice In {(dialog.rb_DWF, "a_1.DWF", "DWF6 ePlot.pc3"), (dialog.rb_JPG, "a_1.JPG", "PublishToWeb JPG.pc3"), (dialog.rb_PNG, "a_1.PNG", "PublishToWeb PNG.pc3")}
             Cad.Ui(Sub()
@@ -215,7 +215,7 @@ Public Class DialogTests
         Cad.Answers.Enqueue("""" & a & """ """ & b & """ """ & gone & """")
         Cad.Click(dialog.Add_DWG)
         System.IO.File.Delete(gone)
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub()
                    dialog.rb_DWG.Checked = True
                    dialog.rb_both.Checked = True
@@ -235,7 +235,7 @@ Public Class DialogTests
         Dim dialog = Cad.SmPlot()
         Cad.Answers.Enqueue(b)
         Cad.Click(dialog.Add_DWG)
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub() dialog.RB_PS.Checked = True)
         Cad.Click(dialog.Start)
         Assert.Equal({"1 " & b & " POK"}, Cad.Rows(dialog))
@@ -250,7 +250,7 @@ Public Class DialogTests
         Dim dialog = Cad.SmPlot()
         Cad.Answers.Enqueue("""" & a & """ """ & b & """")
         Cad.Click(dialog.Add_DWG)
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub() dialog.rb_DWG.Checked = True)
         AddHandler dialog.BtStop.VisibleChanged, Sub()
                                                      If dialog.BtStop.Visible Then Cad.Later(Sub() dialog.BtStop.PerformClick())
@@ -306,9 +306,7 @@ Public Class DialogTests
         Cad.Answers.Enqueue("""" & b & """ """ & gone & """")
         Cad.Click(dialog.Add_DWG)
         System.IO.File.Delete(gone)
-        Directory.CreateDirectory(saveFolder)
-        Cad.Answers.Enqueue(saveFolder)
-        Cad.Click(dialog.AssignDir)
+        SaveTo(dialog.AssignDir)
         Cad.Ui(Sub() dialog.rb_DWG.Checked = True)
         Cad.Click(dialog.Start)
         Assert.Equal({"1 " & b & " MOK.", "2 " & gone & " MError."}, Cad.Rows(dialog))
@@ -330,7 +328,7 @@ Public Class DialogTests
         Dim dialog = Cad.SmPlot()
         Cad.Answers.Enqueue(ThreeFrames("b.dwg"))
         Cad.Click(dialog.Add_DWG)
-        SaveTo(dialog)
+        SaveTo(dialog.AssignDir)
         Cad.Click(dialog.Start)
         Cad.Command("FG")
         Dim marks = Cad.Ui(Function() Enumerable.Range(0, vallatro_seperate.oIdC_MarkSquar.Count).Select(Function(i) vallatro_seperate.oIdC_MarkSquar(i)).ToArray())

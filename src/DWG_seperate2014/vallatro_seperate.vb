@@ -855,14 +855,13 @@ Module vallatro_seperate
     Public Function AflB(aBox As Extents3d, bBox As Extents3d) As Boolean
         Err.Clear()
         On Error Resume Next
-        Dim ax, ay, bx, by, ac As Double
+        Dim ax, ay, bx, by As Double
         ax = aBox.MaxPoint.X - aBox.MinPoint.X
         ay = aBox.MaxPoint.Y - aBox.MinPoint.Y
         bx = bBox.MaxPoint.X - bBox.MinPoint.X
         by = bBox.MaxPoint.Y - bBox.MinPoint.Y
         Dim tmpPoint1 As Point2d = New Point2d((aBox.MinPoint.X + aBox.MaxPoint.X) / 2, (aBox.MaxPoint.Y + aBox.MinPoint.Y) / 2)
         Dim tmpPoint2 As Point2d = New Point2d((bBox.MinPoint.X + bBox.MaxPoint.X) / 2, (bBox.MaxPoint.Y + bBox.MinPoint.Y) / 2)
-        ac = tmpPoint1.GetDistanceTo(tmpPoint2)
         ' Either condition is enough. Example: two 420 x 297 boxes whose centres are 500 apart along
         ' X are apart, because 500 >= (420 + 420) / 2.
         If Math.Abs(tmpPoint1.X - tmpPoint2.X) >= (ax + bx) / 2 Or Math.Abs(tmpPoint1.Y - tmpPoint2.Y) >= (ay + by) / 2 Then Return True

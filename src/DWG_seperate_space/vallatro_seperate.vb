@@ -931,7 +931,7 @@ Partial Module vallatro_seperate
     Public Function AflB(aBox As Extents3d, bBox As Extents3d) As Boolean
         Err.Clear()
         On Error Resume Next
-        Dim W1, W2, H1, H2, d As Double
+        Dim W1, W2, H1, H2 As Double
         Dim P1, P2 As Point2d
         W1 = aBox.MaxPoint.X - aBox.MinPoint.X
         H1 = aBox.MaxPoint.Y - aBox.MinPoint.Y
@@ -939,7 +939,6 @@ Partial Module vallatro_seperate
         H2 = bBox.MaxPoint.Y - bBox.MinPoint.Y
         P1 = New Point2d((aBox.MinPoint.X + aBox.MaxPoint.X) / 2, (aBox.MaxPoint.Y + aBox.MinPoint.Y) / 2)
         P2 = New Point2d((bBox.MinPoint.X + bBox.MaxPoint.X) / 2, (bBox.MaxPoint.Y + bBox.MinPoint.Y) / 2)
-        d = P1.GetDistanceTo(P2)
         ' Apart when the centres lie at least half the summed widths apart along X, or half the
         ' summed heights apart along Y. Two 100 by 100 boxes with centres 100 apart along X count
         ' as apart; two 1000 by 100 boxes with centres 200 apart along X overlap.
