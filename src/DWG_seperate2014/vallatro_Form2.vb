@@ -1,93 +1,109 @@
+Imports System
+
+Imports Autodesk.AutoCAD.Runtime
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports Autodesk.AutoCAD.Geometry
+Imports Autodesk.AutoCAD.DatabaseServices
+
+
+
 Namespace DWG_seperate2014
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class vallatro_Form2
-    Inherits System.Windows.Forms.Form
+Partial Public Class vallatro_Form2
 
-    'Form 重写 Dispose，以清理组件列表。
-    <System.Diagnostics.DebuggerNonUserCode()> _
-    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        Try
-            ' Components are released only on an explicit Dispose, not from the finalizer, and
-            ' MyBase.Dispose runs in Finally so the form is freed even if that call throws.
-            If disposing AndAlso components IsNot Nothing Then
-                components.Dispose()
+    ''' <summary>
+    ''' Maindlg is shown again on both close and dispose, so it reappears however this form goes
+    ''' away.
+    ''' </summary>
+    Private Sub vallatro_Form2_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        Err.Clear()
+        On Error Resume Next
+        Maindlg.visible = True
+    End Sub
+
+    Private Sub vallatro_Form2_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        Err.Clear()
+        On Error Resume Next
+        Maindlg.visible = True
+    End Sub
+
+    Private Sub vallatro_Form2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Err.Clear()
+        On Error Resume Next
+        For i = 0 To BlockNmaeS.Count - 1
+            ListBox1.Items.Add(BlockNmaeS(i))
+        Next
+    End Sub
+
+    Private Sub ButtonDel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonDel.Click
+        Err.Clear()
+        On Error Resume Next
+
+        Dim SelectIndex As Integer = ListBox1.SelectedIndex
+        ' One index serves both removals because ListBox1 lists BlockNmaeS in the same order; -1
+        ' means no selection.
+        If SelectIndex >= 0 And SelectIndex < BlockNmaeS.Count Then BlockNmaeS.RemoveAt(SelectIndex)
+        If SelectIndex >= 0 And SelectIndex < ListBox1.Items.Count Then ListBox1.Items.RemoveAt(SelectIndex)
+        ListBox1.Refresh()
+    End Sub
+
+    Private Sub ButtonSel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSel.Click
+        Err.Clear()
+        On Error Resume Next
+
+        Dim AcDm As Document = Core.Application.DocumentManager.MdiActiveDocument
+        If AcDm Is Nothing Then
+            MsgBox("当前没有打开的图纸文件")
+            Exit Sub
+        End If
+        Dim AcDb As Database = AcDm.Database
+        Me.Visible = False
+        ' Maindlg stays hidden until this form closes, while this form is shown again after each
+        ' pick.
+        Maindlg.visible = False
+        Dim BlkRefId As ObjectId = SelectAnEntity(vbCrLf & "请选择一个图框图块>")
+        If BlkRefId = ObjectId.Null Then
+            MsgBox("未能选中一个图块")
+            Me.Visible = True
+            Exit Sub
+        End If
+
+        Using AcTr As Transaction = AcDb.TransactionManager.StartTransaction
+            Dim TmpEnt As Entity = AcTr.GetObject(BlkRefId, OpenMode.ForRead)
+            ' This is an exact type name match, so subclasses of BlockReference are rejected too.
+            If TmpEnt.GetType.FullName <> "Autodesk.AutoCAD.DatabaseServices.BlockReference" Then
+                MsgBox("选中不是一个图块")
+            Else
+                Dim CurrBlkRef As BlockReference = TmpEnt
+                ' A changed dynamic block is inserted as an anonymous block; the name kept is that of
+                ' the dynamic block.
+                Dim CurrBtr As BlockTableRecord = AcTr.GetObject(CurrBlkRef.DynamicBlockTableRecord, OpenMode.ForRead)
+                Dim CurrBlkName As String = CurrBtr.Name
+                If Not BlockNmaeS.Contains(CurrBlkName) Then
+                    BlockNmaeS.Add(CurrBlkName)
+                    ListBox1.Items.Add(CurrBlkName)
+                Else
+                    MsgBox("该图块已在列表中")
+                End If
             End If
-        Finally
-            MyBase.Dispose(disposing)
-        End Try
+        End Using
+        Me.Visible = True
     End Sub
 
-    'Windows 窗体设计器所必需的
-    Private components As System.ComponentModel.IContainer
+    Private Sub ButtonOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonOK.Click
+        Err.Clear()
+        On Error Resume Next
 
-    '注意: 以下过程是 Windows 窗体设计器所必需的
-    '可以使用 Windows 窗体设计器修改它。  
-    '不要使用代码编辑器修改它。
-    <System.Diagnostics.DebuggerStepThrough()> _
-    Private Sub InitializeComponent()
-        Me.ListBox1 = New System.Windows.Forms.ListBox
-        Me.ButtonSel = New System.Windows.Forms.Button
-        Me.ButtonDel = New System.Windows.Forms.Button
-        Me.ButtonOK = New System.Windows.Forms.Button
-        Me.SuspendLayout()
-        '
-        'ListBox1
-        '
-        Me.ListBox1.FormattingEnabled = True
-        Me.ListBox1.ItemHeight = 12
-        Me.ListBox1.Location = New System.Drawing.Point(9, 9)
-        Me.ListBox1.Name = "ListBox1"
-        Me.ListBox1.Size = New System.Drawing.Size(252, 292)
-        Me.ListBox1.TabIndex = 0
-        '
-        'ButtonSel
-        '
-        Me.ButtonSel.Location = New System.Drawing.Point(269, 12)
-        Me.ButtonSel.Name = "ButtonSel"
-        Me.ButtonSel.Size = New System.Drawing.Size(109, 28)
-        Me.ButtonSel.TabIndex = 1
-        Me.ButtonSel.Text = "从图中选择"
-        Me.ButtonSel.UseVisualStyleBackColor = True
-        '
-        'ButtonDel
-        '
-        Me.ButtonDel.Location = New System.Drawing.Point(269, 49)
-        Me.ButtonDel.Name = "ButtonDel"
-        Me.ButtonDel.Size = New System.Drawing.Size(108, 28)
-        Me.ButtonDel.TabIndex = 2
-        Me.ButtonDel.Text = "移除"
-        Me.ButtonDel.UseVisualStyleBackColor = True
-        '
-        'ButtonOK
-        '
-        Me.ButtonOK.Location = New System.Drawing.Point(270, 273)
-        Me.ButtonOK.Name = "ButtonOK"
-        Me.ButtonOK.Size = New System.Drawing.Size(108, 28)
-        Me.ButtonOK.TabIndex = 3
-        Me.ButtonOK.Text = "OK"
-        Me.ButtonOK.UseVisualStyleBackColor = True
-        '
-        'vallatro_Form2
-        '
-        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(384, 309)
-        Me.Controls.Add(Me.ButtonOK)
-        Me.Controls.Add(Me.ButtonDel)
-        Me.Controls.Add(Me.ButtonSel)
-        Me.Controls.Add(Me.ListBox1)
-        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
-        Me.Name = "vallatro_Form2"
-        Me.ShowIcon = False
-        Me.ShowInTaskbar = False
-        Me.Text = "图框图块名:"
-        Me.TopMost = True
-        Me.ResumeLayout(False)
-
+        Dim UserBlockNames As String = ""
+        For i = 0 To BlockNmaeS.Count - 1
+            ' Every name gets a leading separator, so A and B give "|A|B".
+            UserBlockNames = UserBlockNames & "|" & BlockNmaeS(i)
+        Next
+        ' An empty list is never written, so removing every name keeps the previously saved value.
+        If UserBlockNames <> "" Then writeRegStr("BlockNames", UserBlockNames)
+        Maindlg.visible = True
+        Me.Close()
     End Sub
-    Friend WithEvents ListBox1 As System.Windows.Forms.ListBox
-    Friend WithEvents ButtonSel As System.Windows.Forms.Button
-    Friend WithEvents ButtonDel As System.Windows.Forms.Button
-    Friend WithEvents ButtonOK As System.Windows.Forms.Button
+
 End Class
+
 End Namespace
