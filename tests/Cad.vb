@@ -115,7 +115,7 @@ Friend Module Cad
                       Loop
                       DWG_seperate2014.vallatro_seperate.Boards = 0
                       marksBefore = DWG_seperate2014.vallatro_seperate.oIdC_MarkSquar.Count
-                      DWG_seperate2014.vallatro_seperate.BlockNmaeS.Clear()
+                      DWG_seperate2014.vallatro_seperate.BlockNames.Clear()
                       DWG_seperate2014.vallatro_seperate.LayerName = ""
                       Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\VALLATRO_SP", False)
                       Messages.Clear()

@@ -62,13 +62,13 @@ Public Class FrameRulesTests
     <Fact>
     Public Sub ReadBlockNamesSaysWhetherItLoadedTheSavedNames()
         Cad.Open(Cad.Drawing(Path.Combine(Cad.NewFolder(), "a.dwg"), "LAYOUT|Model|0"))
-        DWG_seperate_space.vallatro_seperate.BlockNmaeS.Clear()
+        DWG_seperate_space.vallatro_seperate.BlockNames.Clear()
         Assert.False(vallatro_seperate.ReadBlockNames())
         vallatro_seperate.writeRegStr("BlockNames", "|TK|A")
         Assert.True(vallatro_seperate.ReadBlockNames())
-        Assert.Equal({"TK", "A"}, vallatro_seperate.BlockNmaeS.Cast(Of String)())
+        Assert.Equal({"TK", "A"}, vallatro_seperate.BlockNames.Cast(Of String)())
         Assert.True(DWG_seperate_space.vallatro_seperate.ReadBlockNames())
-        Assert.Equal({"TK", "A"}, DWG_seperate_space.vallatro_seperate.BlockNmaeS.Cast(Of String)())
+        Assert.Equal({"TK", "A"}, DWG_seperate_space.vallatro_seperate.BlockNames.Cast(Of String)())
     End Sub
 
     <Fact>

@@ -957,7 +957,7 @@ L0:
             Me.LayerBlockSet.Visible = True
             Me.LayerBlockSet.Text = "设定图块"
 
-            If vallatro_seperate.BlockNmaeS.Count = 0 Then
+            If vallatro_seperate.BlockNames.Count = 0 Then
                 If Not vallatro_seperate.ReadBlockNames Then
                     Me.LayerBlockSet.Focus()
                 End If

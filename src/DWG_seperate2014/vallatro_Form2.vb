@@ -29,8 +29,8 @@ Partial Public Class vallatro_Form2
     Private Sub vallatro_Form2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Err.Clear()
         On Error Resume Next
-        For i = 0 To BlockNmaeS.Count - 1
-            ListBox1.Items.Add(BlockNmaeS(i))
+        For i = 0 To BlockNames.Count - 1
+            ListBox1.Items.Add(BlockNames(i))
         Next
     End Sub
 
@@ -39,9 +39,9 @@ Partial Public Class vallatro_Form2
         On Error Resume Next
 
         Dim SelectIndex As Integer = ListBox1.SelectedIndex
-        ' One index serves both removals because ListBox1 lists BlockNmaeS in the same order; -1
+        ' One index serves both removals because ListBox1 lists BlockNames in the same order; -1
         ' means no selection.
-        If SelectIndex >= 0 And SelectIndex < BlockNmaeS.Count Then BlockNmaeS.RemoveAt(SelectIndex)
+        If SelectIndex >= 0 And SelectIndex < BlockNames.Count Then BlockNames.RemoveAt(SelectIndex)
         If SelectIndex >= 0 And SelectIndex < ListBox1.Items.Count Then ListBox1.Items.RemoveAt(SelectIndex)
         ListBox1.Refresh()
     End Sub
@@ -78,8 +78,8 @@ Partial Public Class vallatro_Form2
                 ' the dynamic block.
                 Dim CurrBtr As BlockTableRecord = AcTr.GetObject(CurrBlkRef.DynamicBlockTableRecord, OpenMode.ForRead)
                 Dim CurrBlkName As String = CurrBtr.Name
-                If Not BlockNmaeS.Contains(CurrBlkName) Then
-                    BlockNmaeS.Add(CurrBlkName)
+                If Not BlockNames.Contains(CurrBlkName) Then
+                    BlockNames.Add(CurrBlkName)
                     ListBox1.Items.Add(CurrBlkName)
                 Else
                     MsgBox("该图块已在列表中")
@@ -94,9 +94,9 @@ Partial Public Class vallatro_Form2
         On Error Resume Next
 
         Dim UserBlockNames As String = ""
-        For i = 0 To BlockNmaeS.Count - 1
+        For i = 0 To BlockNames.Count - 1
             ' Every name gets a leading separator, so A and B give "|A|B".
-            UserBlockNames = UserBlockNames & "|" & BlockNmaeS(i)
+            UserBlockNames = UserBlockNames & "|" & BlockNames(i)
         Next
         ' An empty list is never written, so removing every name keeps the previously saved value.
         If UserBlockNames <> "" Then writeRegStr("BlockNames", UserBlockNames)

@@ -15,7 +15,7 @@ Module vallatro_seperate
     Public LayerName As String
     Public IsDoing As Boolean
 
-    Public BlockNmaeS As StringCollection = New StringCollection
+    Public BlockNames As StringCollection = New StringCollection
 
     Public Boards As Integer = 0                                  '//边框数
     ''' <summary>
@@ -603,9 +603,9 @@ Module vallatro_seperate
         ' Names are joined with commas because a group code 2 filter treats a comma-separated list
         ' as alternatives.
         Dim str As String = ""
-        If BlockNmaeS.Count > 0 Then str = BlockNmaeS(0)
-        For i As Integer = 1 To BlockNmaeS.Count - 1
-            str = str & "," & BlockNmaeS(i)
+        If BlockNames.Count > 0 Then str = BlockNames(0)
+        For i As Integer = 1 To BlockNames.Count - 1
+            str = str & "," & BlockNames(i)
         Next
         Dim ed As Autodesk.AutoCAD.EditorInput.Editor = Application.DocumentManager.MdiActiveDocument.Editor
 
@@ -1138,12 +1138,12 @@ Module vallatro_seperate
         Dim tmpStr As String = readRegStr("BlockNames")
         If tmpStr = "" Then Return False
         ' Names are stored separated by "|". Empty pieces are skipped, and names are appended to
-        ' BlockNmaeS without clearing it first.
+        ' BlockNames without clearing it first.
         Dim tmpStr1() As String = Split(tmpStr, "|")
         Dim tmp As String
         For i = 0 To (UBound(tmpStr1))
             tmp = tmpStr1(i)
-            If tmp <> "" Then BlockNmaeS.Add(tmp)
+            If tmp <> "" Then BlockNames.Add(tmp)
         Next
         Return True
     End Function

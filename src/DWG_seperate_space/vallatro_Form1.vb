@@ -747,7 +747,7 @@ Public Class vallatro_Form1
             Cbb_Seperate.Width = 70
             LayerBlockSet.Visible = True
             LayerBlockSet.Text = "设定图块"
-            If BlockNmaeS.Count = 0 Then
+            If BlockNames.Count = 0 Then
                 If Not ReadBlockNames() Then LayerBlockSet.Focus()
             End If
         End If

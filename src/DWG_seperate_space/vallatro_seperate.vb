@@ -15,7 +15,7 @@ Partial Module vallatro_seperate
     ''' <summary>
     ''' Block names for frame mode 2, filled by ReadBlockNames.
     ''' </summary>
-    Public BlockNmaeS As New StringCollection
+    Public BlockNames As New StringCollection
     ''' <summary>
     ''' Layer searched in frame mode 1.
     ''' </summary>
@@ -637,13 +637,13 @@ Partial Module vallatro_seperate
         AskExt(maxP, minP)
         Dim tmpstr As String
         tmpstr = ""
-        If BlockNmaeS.Count > 0 Then
-            tmpstr = BlockNmaeS(0)
+        If BlockNames.Count > 0 Then
+            tmpstr = BlockNames(0)
 
             ' Block names are joined with commas, which the selection filter reads as a list of
             ' alternatives.
-            For i As Integer = 1 To BlockNmaeS.Count - 1
-                tmpstr = tmpstr & "," & BlockNmaeS(i)
+            For i As Integer = 1 To BlockNames.Count - 1
+                tmpstr = tmpstr & "," & BlockNames(i)
             Next
         End If
         Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
@@ -1239,14 +1239,14 @@ Partial Module vallatro_seperate
         Dim tmpstr As String
         Dim strArray() As String
         ' Values are separated by |, and empty pieces are skipped. Names are appended, so
-        ' BlockNmaeS keeps its earlier entries.
+        ' BlockNames keeps its earlier entries.
         strArray = Split(str, "|")
         Dim myVar As Integer
         myVar = 0
         For i As Integer = myVar To UBound(strArray)
             tmpstr = strArray(i)
             If tmpstr <> "" Then
-                BlockNmaeS.Add(tmpstr)
+                BlockNames.Add(tmpstr)
             End If
         Next
         ReadBlockNames = True
