@@ -340,7 +340,7 @@ Module vallatro_seperate
         Err.Clear()
         On Error Resume Next
         Dim ed As Autodesk.AutoCAD.EditorInput.Editor = Application.DocumentManager.MdiActiveDocument.Editor
-        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(0, "ACAD_PROXY_ENTITY")}
+        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(DxfCode.Start, "ACAD_PROXY_ENTITY")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectWindow(aBox.MinPoint, aBox.MaxPoint, sfw)
         ' Only an Error status is treated as finding no proxies.
@@ -366,7 +366,7 @@ Module vallatro_seperate
         Dim localDb As Database = Application.DocumentManager.MdiActiveDocument.Database
         ' This is a full window selection, so entities that cross the frame border are not copied.
         ' Entities matched by the proxy filter are excluded.
-        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(-4, "<NOT"), New TypedValue(0, "ACAD_PROXY_ENTITY"), New TypedValue(-4, "NOT>")}
+        Dim typValsXsf As TypedValue() = New TypedValue() {New TypedValue(DxfCode.Operator, "<NOT"), New TypedValue(DxfCode.Start, "ACAD_PROXY_ENTITY"), New TypedValue(DxfCode.Operator, "NOT>")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectWindow(aBox.MinPoint, aBox.MaxPoint, sfw)
 
@@ -423,8 +423,8 @@ Module vallatro_seperate
         End If
 
         Dim typValsXsf As TypedValue() = New TypedValue() { _
-            New TypedValue(-4, "<OR"), New TypedValue(0, "LWPOLYLINE"), New TypedValue(0, "POLYLINE"), _
-            New TypedValue(0, "INSERT"), New TypedValue(-4, "OR>")}
+            New TypedValue(DxfCode.Operator, "<OR"), New TypedValue(DxfCode.Start, "LWPOLYLINE"), New TypedValue(DxfCode.Start, "POLYLINE"), _
+            New TypedValue(DxfCode.Start, "INSERT"), New TypedValue(DxfCode.Operator, "OR>")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         ' A crossing selection takes every polyline or block reference that touches the probe, so
         ' the resulting box can reach far beyond the probe.
@@ -461,8 +461,8 @@ Module vallatro_seperate
         ' This draws a temporary diagonal over the window being searched.
         ed.DrawVector(minP, maxP, 1, True)
         Dim typValsXsf As TypedValue() = New TypedValue() { _
-            New TypedValue(-4, "<OR"), New TypedValue(0, "LWPOLYLINE"), New TypedValue(0, "POLYLINE"), _
-                                New TypedValue(0, "INSERT"), New TypedValue(-4, "OR>")}
+            New TypedValue(DxfCode.Operator, "<OR"), New TypedValue(DxfCode.Start, "LWPOLYLINE"), New TypedValue(DxfCode.Start, "POLYLINE"), _
+                                New TypedValue(DxfCode.Start, "INSERT"), New TypedValue(DxfCode.Operator, "OR>")}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         ' Only entities wholly inside the window are taken.
         Dim psr As PromptSelectionResult = ed.SelectWindow(minP, maxP, sfw)
@@ -564,8 +564,8 @@ Module vallatro_seperate
         ' Build the filter list so that only polylines on the
         ' provided layer are selected
         Dim typValsXsf As TypedValue() = New TypedValue() { _
-                New TypedValue(-4, "<OR"), New TypedValue(0, "LWPOLYLINE"), New TypedValue(0, "POLYLINE"), _
-                                    New TypedValue(-4, "OR>"), New TypedValue(8, LayerName)}
+                New TypedValue(DxfCode.Operator, "<OR"), New TypedValue(DxfCode.Start, "LWPOLYLINE"), New TypedValue(DxfCode.Start, "POLYLINE"), _
+                                    New TypedValue(DxfCode.Operator, "OR>"), New TypedValue(DxfCode.LayerName, LayerName)}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectCrossingWindow(maxP, minP, sfw)
         If psr.Status = PromptStatus.Error Then
@@ -612,7 +612,7 @@ Module vallatro_seperate
         ' Build the filter list so that only entities of the provided
         ' block names are selected
         Dim typValsXsf As TypedValue() = New TypedValue() { _
-                New TypedValue(0, "Insert"), New TypedValue(2, str)}
+                New TypedValue(DxfCode.Start, "Insert"), New TypedValue(DxfCode.BlockName, str)}
         Dim sfw As SelectionFilter = New SelectionFilter(typValsXsf)
         Dim psr As PromptSelectionResult = ed.SelectCrossingWindow(maxP, minP, sfw)
         If psr.Status = PromptStatus.Error Then
