@@ -12,7 +12,7 @@ Imports Autodesk.AutoCAD.Colors
 
 Namespace DWG_seperate2014
 Public Class C_test
-    <CommandMethod("NNN")> Public Sub nnnn()
+    <CommandMethod("NNN")> Public Sub DwgNameWithSubPath()
         AskDwgNameWithSubPath()
     End Sub
 
@@ -65,8 +65,8 @@ Public Class C_test
     ''' running and nothing was plotted.
     ''' </summary>
     Public Shared Function plotWindow2(E2d As Extents2d, outFname As String) As Boolean
-        Plotwindow2 = False
-        Dim acDoc As Document = ADS.Core.Application.DocumentManager.MdiActiveDocument
+        plotWindow2 = False
+        Dim acDoc As Document = ads.Core.Application.DocumentManager.MdiActiveDocument
         Dim acCurDb As Database = acDoc.Database
 
         ' Start a transaction in the current database
@@ -244,12 +244,12 @@ Public Class C_test
         Next
     End Sub
     <CommandMethod("LayoutList")> Public Sub LayoutTabList()
-        Dim acDoc As ads.Document = ADS.Core.Application.DocumentManager.MdiActiveDocument
+        Dim acDoc As ads.Document = ads.Core.Application.DocumentManager.MdiActiveDocument
         Dim acCurDB As adb.Database = acDoc.Database
         Dim acEd As Editor = acDoc.Editor
         ' Add throws on a duplicate key, so two layouts with the same tab order would stop the
         ' loop; the Model layout has tab order 0 and comes first.
-        Dim l As New SortedDictionary(Of Integer, String) 'Sets up variable "l" as the SortedDictionary
+        Dim layoutNames As New SortedDictionary(Of Integer, String)
 
         Using acLckDocument As ads.DocumentLock = acDoc.LockDocument()
             Using acTrans As Transaction = acCurDB.TransactionManager.StartTransaction()
@@ -262,25 +262,24 @@ Public Class C_test
 
                 For Each kvp As DBDictionaryEntry In dictObject
                     dictID = kvp.Value
-                    Dim Layo As Layout = dictID.GetObject(OpenMode.ForRead)
+                    Dim acLayout As Layout = dictID.GetObject(OpenMode.ForRead)
 
-                    '"l" is the SortedDictionary variable and keeps the layouts sorted by tab order, whatever order they are read in.
-                    l.Add(Layo.TabOrder, Layo.LayoutName)
+                    ' layoutNames keeps the layouts sorted by tab order, whatever order they are read in.
+                    layoutNames.Add(acLayout.TabOrder, acLayout.LayoutName)
 
                     'This is what actually makes the change on screen
-                    LayoutManager.Current.CurrentLayout = Layo.LayoutName
+                    LayoutManager.Current.CurrentLayout = acLayout.LayoutName
                     ' The message box pauses after each layout switch, so every tab is shown in
                     ' turn.
-                    MsgBox(Layo.LayoutName)
+                    MsgBox(acLayout.LayoutName)
                 Next
                 acTrans.Commit()
             End Using
 
 
             ' Write the message to the command line
-            For Each ky As String In l.Values
-                'Because of the ".Values" part of the For Each line, string "ky" gives the values of the SortedDictionary (l), instead of the key.
-                acEd.WriteMessage(ky & vbCrLf)
+            For Each layoutName As String In layoutNames.Values
+                acEd.WriteMessage(layoutName & vbCrLf)
             Next
 
         End Using

@@ -10,7 +10,7 @@ Namespace DWG_seperate_space
 Public Class C_test
 
     <CommandMethod("NNN")>
-    Sub nnnn()
+    Sub DwgNameWithSubPath()
 
         Call vallatro_seperate.AskDwgNameWithSubPath()
 
@@ -32,17 +32,17 @@ Public Class C_test
     Public Sub BatchFiles()
         Dim openFileDialog As New System.Windows.Forms.OpenFileDialog()
         If openFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            For Each _fileName As String In openFileDialog.FileNames
+            For Each fileName As String In openFileDialog.FileNames
                 Dim dm As DocumentCollection = Application.DocumentManager
-                Dim db As Document = dm.Open(_fileName, False)
-                Using doclock As DocumentLock = db.LockDocument()
+                Dim doc As Document = dm.Open(fileName, False)
+                Using doclock As DocumentLock = doc.LockDocument()
                     ' A string sent to the command line would run only after this command, once the
                     ' drawing is closed, so the opened (active) drawing is zoomed here.
                     Application.AcadApplication.ZoomAll()
 
                 End Using
                 MsgBox("OK")
-                db.CloseAndDiscard()
+                doc.CloseAndDiscard()
             Next
         End If
 
@@ -148,10 +148,6 @@ Public Class C_test
     <CommandMethod("BBB")>
     Public Sub DoJob2()
         Dim ed = Application.DocumentManager.MdiActiveDocument.Editor
-        Dim keywords As String = ""
-        Dim Job As String = ""
-        Dim msg As String = ""
-        Dim flag As Boolean = True
         Dim dwgName As String
         Dim outFname As String
         Dim n As Integer
@@ -187,24 +183,24 @@ Public Class C_test
         Dim ed As Editor = Acaddoc.Editor
         ' Keys are tab orders, so names come out in tab order; Add throws if two layouts share a
         ' tab order.
-        Dim bts As New SortedDictionary(Of Integer, String)
+        Dim layoutNames As New SortedDictionary(Of Integer, String)
 
         Using Acaddoc.LockDocument
             Using trans As Transaction = db.TransactionManager.StartTransaction()
-                Dim btDict As DBDictionary = TryCast(db.LayoutDictionaryId.GetObject(OpenMode.ForRead), DBDictionary)
-                For Each btDictEntry As DBDictionaryEntry In btDict
-                    Dim blockTab As Layout = TryCast(btDictEntry.Value.GetObject(OpenMode.ForRead), Layout)
-                    bts.Add(blockTab.TabOrder, blockTab.LayoutName)
+                Dim layoutDict As DBDictionary = TryCast(db.LayoutDictionaryId.GetObject(OpenMode.ForRead), DBDictionary)
+                For Each layoutDictEntry As DBDictionaryEntry In layoutDict
+                    Dim acLayout As Layout = TryCast(layoutDictEntry.Value.GetObject(OpenMode.ForRead), Layout)
+                    layoutNames.Add(acLayout.TabOrder, acLayout.LayoutName)
                     ' Each layout is made current in turn, so the last dictionary entry is left
                     ' current.
-                    LayoutManager.Current.CurrentLayout = blockTab.LayoutName
+                    LayoutManager.Current.CurrentLayout = acLayout.LayoutName
 
-                    MsgBox(blockTab.LayoutName)
+                    MsgBox(acLayout.LayoutName)
                 Next
                 trans.Commit()
             End Using
-            For Each bt As String In bts.Values
-                ed.WriteMessage(bt & vbCrLf)
+            For Each layoutName As String In layoutNames.Values
+                ed.WriteMessage(layoutName & vbCrLf)
             Next
         End Using
 
