@@ -143,7 +143,6 @@ Public Class vallatro_Form1
         Exit Sub
 
 L0:
-100:
     End Sub
 
     ''' <summary>
@@ -286,10 +285,9 @@ L0:
     Private Sub add_a_fileByDir(ByVal fn As String, ByVal fd As String)
         Err.Clear()
         On Error Resume Next
-        Dim i_tmp As String, j_tmp As String, k_tmp As String
+        Dim FileDir As String, MainDir As String, SubDir As String
 
         If FILE_total > 1024 Then
-            Dim rep2List As Boolean = True
             Exit Sub
         End If
 
@@ -300,12 +298,12 @@ L0:
             DataGridView1.Rows(FILE_total - 1).Cells(0).Value = FILE_total
             DataGridView1.Rows(FILE_total - 1).Cells(1).Value = fn
 
-            ' For fd "D:\dwg" and fn "D:\dwg\A\B\x.dwg", this gives i_tmp "D:\dwg\A\B\", j_tmp
-            ' "D:\dwg\" and k_tmp "A\B\". A file directly in fd gets "".
-            i_tmp = Strings.Left(fn, InStrRev(fn, "\"))
-            j_tmp = fd + "\"
-            k_tmp = Strings.Right(i_tmp, Len(i_tmp) - Len(j_tmp))
-            DWGSubDir(FILE_total - 1) = k_tmp
+            ' For fd "D:\dwg" and fn "D:\dwg\A\B\x.dwg", this gives FileDir "D:\dwg\A\B\", MainDir
+            ' "D:\dwg\" and SubDir "A\B\". A file directly in fd gets "".
+            FileDir = Strings.Left(fn, InStrRev(fn, "\"))
+            MainDir = fd + "\"
+            SubDir = Strings.Right(FileDir, Len(FileDir) - Len(MainDir))
+            DWGSubDir(FILE_total - 1) = SubDir
         End If
     End Sub
 
@@ -486,12 +484,12 @@ L0:
             End If
         Next
 
-        Dim tmp As String = vallatro_seperate.readRegStr("plottor")
+        Dim plottor_last As String = vallatro_seperate.readRegStr("plottor")
 
-        If tmp <> "" Then
+        If plottor_last <> "" Then
             ' FindString matches the first item starting with the text, ignoring case. It returns
             ' -1 when the saved name is gone, which clears the selection so Start refuses to run.
-            Cbb_plottor.SelectedIndex = Cbb_plottor.FindString(tmp)
+            Cbb_plottor.SelectedIndex = Cbb_plottor.FindString(plottor_last)
         Else
             Cbb_plottor.SelectedIndex = 0
         End If
@@ -512,7 +510,7 @@ L0:
         End If
 
         Dim pcfg As Autodesk.AutoCAD.PlottingServices.PlotConfig
-        Dim Plotsize_tmp As String
+        Dim plotsize_last As String
 
         Autodesk.AutoCAD.PlottingServices.PlotConfigManager.SetCurrentConfig(Cbb_plottor.SelectedItem.ToString)
 
@@ -526,10 +524,10 @@ L0:
             Cbb_Size.Items.Add(pcfg.GetLocalMediaName(vallatro_plot.CanonicalMedlist.Item(i)))
         Next i
 
-        Plotsize_tmp = vallatro_seperate.readRegStr("plotsize")
+        plotsize_last = vallatro_seperate.readRegStr("plotsize")
 
-        If Plotsize_tmp <> "" Then
-            Cbb_Size.SelectedIndex = Cbb_Size.FindString(Plotsize_tmp)
+        If plotsize_last <> "" Then
+            Cbb_Size.SelectedIndex = Cbb_Size.FindString(plotsize_last)
         Else
             Cbb_Size.SelectedIndex = Cbb_Size.FindString("A1")
         End If
@@ -548,7 +546,7 @@ L0:
         Cbb_PlotStyle.Items.Clear()
 
         Dim psNs As StringCollection = Autodesk.AutoCAD.PlottingServices.PlotConfigManager.ColorDependentPlotStyles
-        Dim tmp, tmp_tmp As String
+        Dim tmp, PlotStyle_last As String
         Dim i As Integer
         For i = 0 To psNs.Count - 1 Step 1
             tmp = psNs.Item(i).ToString
@@ -558,10 +556,10 @@ L0:
             Cbb_PlotStyle.Items.Add(tmp)
         Next
 
-        tmp_tmp = vallatro_seperate.readRegStr("plotstyle")
+        PlotStyle_last = vallatro_seperate.readRegStr("plotstyle")
 
-        If tmp_tmp <> "" Then
-            Cbb_PlotStyle.SelectedIndex = Cbb_PlotStyle.FindString(tmp_tmp)
+        If PlotStyle_last <> "" Then
+            Cbb_PlotStyle.SelectedIndex = Cbb_PlotStyle.FindString(PlotStyle_last)
         Else
             Cbb_PlotStyle.SelectedIndex = Cbb_PlotStyle.FindString("mono")
         End If
@@ -616,7 +614,6 @@ L0:
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim tmp As Integer = 1
     End Sub
 
     Private Sub Start_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Start.Click
@@ -765,19 +762,19 @@ L0:
 
 
                 Dim acLckDoc As DocumentLock
-                Dim str_tmp As String
+                Dim DwgFileName As String
                 Dim retVal As Boolean
 
 
                 ' The blank new-row at the end has an empty name and is skipped below.
-                str_tmp = Trim(DataGridView1.Rows(j).Cells(1).Value)
+                DwgFileName = Trim(DataGridView1.Rows(j).Cells(1).Value)
 
                 ' path_save.Text always ends with a backslash, so plain concatenation works. For
                 ' example, "D:\out\" + "A\B\" gives "D:\out\A\B\".
                 SubDir = path_save.Text + DWGSubDir(j)
                 retVal = CreateDir(SubDir)
 
-                If str_tmp <> "" Then
+                If DwgFileName <> "" Then
                     ' Only rows with an empty status are processed. Running again therefore skips
                     ' drawings that already have a result and handles only newly added rows.
                     If DataGridView1.Rows(j).Cells(2).Value = "" Then
@@ -786,7 +783,7 @@ L0:
                         ' Open makes this drawing the active document, which LayoutList and the
                         ' later zoom and TILEMODE calls act on.
                         Err.Clear()
-                        Dim acDoc As Document = docMgr.Open(str_tmp, False)
+                        Dim acDoc As Document = docMgr.Open(DwgFileName, False)
                         ' A drawing that cannot be opened gets the failure status of each space asked
                         ' for; the job must not run on the drawing that stays active.
                         If Err.Number <> 0 Then

@@ -70,8 +70,8 @@ Public Class vallatro_Form1
     Sub ListAFolder(ByVal SelectedFd As String, ByVal fd As String, ByRef n As Integer)
         Err.Clear()
         On Error Resume Next
-        Dim spth, fld As Object
-        Dim myFileName As String
+        Dim folder, fso As Object
+        Dim FileExt As String
 
         ' A bare drive such as "C:" or "C:\" is refused.
         If Len(fd.TrimEnd("\"c)) = 2 Then
@@ -81,15 +81,15 @@ Public Class vallatro_Form1
             Maindlg.topmost = True
             Exit Sub
         End If
-        fld = CreateObject("Scripting.FileSystemObject")
+        fso = CreateObject("Scripting.FileSystemObject")
         Dim file_item, FD_item As Object
 
-        spth = fld.GetFolder(fd)
-        For Each file_item In spth.Files
+        folder = fso.GetFolder(fd)
+        For Each file_item In folder.Files
             ' Text after the last dot, lower-cased. Example: "a.b.DWG" gives "dwg". A name without
             ' a dot yields the whole name.
-            myFileName = LCase(Strings.Right(file_item.name, Len(file_item.name) - InStrRev(file_item.name, ".")))
-            If myFileName = "dwg" Then
+            FileExt = LCase(Strings.Right(file_item.name, Len(file_item.name) - InStrRev(file_item.name, ".")))
+            If FileExt = "dwg" Then
                 add_a_fileByDir(file_item.path, SelectedFd)
                 n = n + 1
                 ' n is shared ByRef across the recursion and caps the files found at 1024, the
@@ -99,7 +99,7 @@ Public Class vallatro_Form1
                 End If
             End If
         Next
-        For Each FD_item In spth.SubFolders
+        For Each FD_item In folder.SubFolders
             Err.Clear()
             ' From here on any error jumps to 100. This ends the scan of the remaining subfolders
             ' and skips the refresh below.
@@ -114,8 +114,8 @@ Public Class vallatro_Form1
         Next
         DataGridView1.Refresh()
         Me.Refresh()
-        fld = Nothing
-        spth = Nothing
+        fso = Nothing
+        folder = Nothing
         FD_item = Nothing
         file_item = Nothing
         Exit Sub
@@ -217,10 +217,8 @@ Public Class vallatro_Form1
     Private Sub add_a_fileByDir(ByVal fn As String, ByVal fd As String)
         Err.Clear()
         On Error Resume Next
-        Dim RelativeDir As String, MainDir As String
+        Dim MainDir As String, FileDir As String
         If FILE_total > 1024 Then
-            Dim answ As Boolean = True
-
             Exit Sub
         End If
         If fn <> "" Then
@@ -229,13 +227,13 @@ Public Class vallatro_Form1
             DataGridView1.Rows.Add()
             DataGridView1.Rows(FILE_total - 1).Cells(0).Value = FILE_total
             DataGridView1.Rows(FILE_total - 1).Cells(1).Value = fn
-            MainDir = Strings.Left(fn, InStrRev(fn, "\"))
-            RelativeDir = fd + "\"
+            FileDir = Strings.Left(fn, InStrRev(fn, "\"))
+            MainDir = fd + "\"
             ' Relative part of the file's folder. Example: chosen folder C:\A and file
-            ' C:\A\B\x.dwg give MainDir "C:\A\B\" and RelativeDir "C:\A\", so ss is "B\".
-            Dim ss As String = Strings.Right(MainDir, Len(MainDir) - Len(RelativeDir))
+            ' C:\A\B\x.dwg give FileDir "C:\A\B\" and MainDir "C:\A\", so SubDir is "B\".
+            Dim SubDir As String = Strings.Right(FileDir, Len(FileDir) - Len(MainDir))
             ' DWGSubDir is indexed by grid row from 0, which is how Start_Click reads it.
-            DWGSubDir(FILE_total - 1) = ss
+            DWGSubDir(FILE_total - 1) = SubDir
         End If
     End Sub
 
@@ -311,14 +309,14 @@ Public Class vallatro_Form1
     Private Sub AssignDir_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AssignDir.Click
         Err.Clear()
         On Error Resume Next
-        Dim path As New FolderBrowserDialog
-        path.Description = "选择用于保存的文件夹:"
-        path.SelectedPath = readRegStr("LastPath")
-        path.ShowNewFolderButton = True
-        Dim dd As Object
-        If (path.ShowDialog() = DialogResult.OK) Then
-            dd = path.SelectedPath
-            If dd = "" Then
+        Dim oFolder As New FolderBrowserDialog
+        oFolder.Description = "选择用于保存的文件夹:"
+        oFolder.SelectedPath = readRegStr("LastPath")
+        oFolder.ShowNewFolderButton = True
+        Dim path As Object
+        If (oFolder.ShowDialog() = DialogResult.OK) Then
+            path = oFolder.SelectedPath
+            If path = "" Then
                 Maindlg.topmost = False
                 MsgBox("Path not selected...")
                 Maindlg.topmost = True
@@ -330,22 +328,22 @@ Public Class vallatro_Form1
             Maindlg.topmost = True
             Exit Sub
         End If
-        If dd <> "" Then
+        If path <> "" Then
         Else
             Maindlg.topmost = False
             MsgBox("Sorry! No folder to restore files is assigned!")
             Maindlg.topmost = True
         End If
         ' The trailing "\" lets DWGSubDir be appended directly.
-        If Strings.Right(dd, 1) <> "\" Then
-            dd = dd & "\"
+        If Strings.Right(path, 1) <> "\" Then
+            path = path & "\"
         End If
-        If dd <> "" Then
-            path_save.Text = dd
+        If path <> "" Then
+            path_save.Text = path
         End If
-        DestDir = dd
+        DestDir = path
         ' Reused as the start folder next time.
-        writeRegStr("LastPath", dd)
+        writeRegStr("LastPath", path)
 
         If DataGridView1.RowCount > 1 Then
             Start.Enabled = True
@@ -368,12 +366,12 @@ Public Class vallatro_Form1
                 Cbb_plottor.Items.Add(piCol.Item(i).DeviceName)
             End If
         Next
-        Dim kmd_pt_last As String = readRegStr("plottor")
-        If kmd_pt_last <> "" Then
+        Dim plottor_last As String = readRegStr("plottor")
+        If plottor_last <> "" Then
             ' FindString matches by prefix and returns -1 when nothing matches, which leaves no
             ' plotter selected. On an empty list, the error from index 0 is absorbed by On Error
             ' Resume Next.
-            Cbb_plottor.SelectedIndex = Cbb_plottor.FindString(kmd_pt_last)
+            Cbb_plottor.SelectedIndex = Cbb_plottor.FindString(plottor_last)
         Else
 
             Cbb_plottor.SelectedIndex = 0
@@ -397,9 +395,9 @@ Public Class vallatro_Form1
         For i = 0 To CanonicalMedlist.Count - 1
             Cbb_Size.Items.Add(pc.GetLocalMediaName(CanonicalMedlist.Item(i)))
         Next
-        Dim kmd_size_last As String = readRegStr("plotsize")
-        If kmd_size_last <> "" Then
-            Cbb_Size.SelectedIndex = Cbb_Size.FindString(kmd_size_last)
+        Dim plotsize_last As String = readRegStr("plotsize")
+        If plotsize_last <> "" Then
+            Cbb_Size.SelectedIndex = Cbb_Size.FindString(plotsize_last)
         Else
             Cbb_Size.SelectedIndex = Cbb_Size.FindString("A1")
         End If
@@ -471,9 +469,6 @@ Public Class vallatro_Form1
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim n As Integer
-        n = 1
-
     End Sub
 
     Private Sub Start_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Start.Click
@@ -553,10 +548,10 @@ Public Class vallatro_Form1
         Dim succeeded As Boolean
         If ThisDWG.Checked Then
             ACADdoc = AcadBase.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-            Dim oldfilenameD As String = AskDwgNameWithNoPath()
+            Dim DWG_Name As String = AskDwgNameWithNoPath()
             ' The document must be locked to change it from this session-context command.
-            Dim ThisDWG As Autodesk.AutoCAD.ApplicationServices.DocumentLock = ACADdoc.LockDocument()
-            Using ThisDWG
+            Dim acLckDoc As Autodesk.AutoCAD.ApplicationServices.DocumentLock = ACADdoc.LockDocument()
+            Using acLckDoc
                 ' If a layout tab is active, the job stays in paper space; this mode only handles
                 ' the current space.
                 If Not ACADdoc.Database.TileMode Then
@@ -568,7 +563,7 @@ Public Class vallatro_Form1
                     MsgBox("软件必须升级方可运行。")
                     Exit Sub
                 End If
-                succeeded = DoJob(k, plottertype, path_save.Text, plottor, PaperSize, PlotStyle, RB_Z.Checked, oldfilenameD)
+                succeeded = DoJob(k, plottertype, path_save.Text, plottor, PaperSize, PlotStyle, RB_Z.Checked, DWG_Name)
             End Using
         Else
             ' The stop button takes Start's place for the batch; both are restored afterwards.
@@ -605,12 +600,12 @@ Public Class vallatro_Form1
                             DataGridView1.Rows(nt).Cells(2).Value = If(RB_PS.Checked, "", "MError.") & If(RB_ms.Checked, "", "PError")
                             Continue For
                         End If
-                        Dim paser As Boolean = False
-                        Dim oldfilenameD As String = AskDwgNameWithNoPath()
+                        Dim paperSpaceOK As Boolean = False
+                        Dim DWG_Name As String = AskDwgNameWithNoPath()
                         Dim LayoutLists As Specialized.StringCollection
                         LayoutLists = LayoutList()
-                        Dim ThisDWG As Autodesk.AutoCAD.ApplicationServices.DocumentLock = ACADdoc.LockDocument()
-                        Using ThisDWG
+                        Dim acLckDoc As Autodesk.AutoCAD.ApplicationServices.DocumentLock = ACADdoc.LockDocument()
+                        Using acLckDoc
                             If DWG_Expired() Then
                                 IsDoing = False
                                 MsgBox("软件必须升级方可运行。")
@@ -621,7 +616,7 @@ Public Class vallatro_Form1
                                 '如果模型空间
                                 AcadBase.ApplicationServices.Application.SetSystemVariable("TILEMODE", 1)
                                 AcadBase.ApplicationServices.Application.AcadApplication.ZoomExtents()
-                                If DoJob(k, plottertype, DestDir_tt, plottor, PaperSize, PlotStyle, RB_Z.Checked, oldfilenameD) Then
+                                If DoJob(k, plottertype, DestDir_tt, plottor, PaperSize, PlotStyle, RB_Z.Checked, DWG_Name) Then
                                     DataGridView1.Rows(nt).Cells(2).Value = "MOK."
                                 Else
                                     DataGridView1.Rows(nt).Cells(2).Value = "MError."
@@ -641,9 +636,9 @@ Public Class vallatro_Form1
                                     ' does not short-circuit, so DoJob still runs for every layout
                                     ' after the first success. POK means at least one layout
                                     ' succeeded.
-                                    paser = paser Or DoJob(k, plottertype, DestDir_tt, plottor, PaperSize, PlotStyle, RB_Z.Checked, oldfilenameD & "_" & LayoutLists.Item(j))
+                                    paperSpaceOK = paperSpaceOK Or DoJob(k, plottertype, DestDir_tt, plottor, PaperSize, PlotStyle, RB_Z.Checked, DWG_Name & "_" & LayoutLists.Item(j))
                                 Next
-                                If paser Then
+                                If paperSpaceOK Then
                                     ' The result is appended to the model-space status, so "both"
                                     ' gives e.g. "MOK.POK".
                                     DataGridView1.Rows(nt).Cells(2).Value += "POK"
