@@ -224,16 +224,16 @@ Module vallatro_seperate
             For Each oId As ObjectId In idarray
                 ' Entities that cannot be opened or have no geometric extents are skipped, not
                 ' failed on.
-                Dim Booltmp As Boolean = True
+                Dim hasExtents As Boolean = True
                 Try
                     ' The True argument also opens erased objects.
                     Dim acEnt As Entity = tm.GetObject(oId, OpenMode.ForRead, True)
                     tmpExts = acEnt.GeometricExtents
                 Catch
-                    Booltmp = False
+                    hasExtents = False
                 Finally
                 End Try
-                If Booltmp Then
+                If hasExtents Then
                     If bFirst Then
                         minX = tmpExts.MinPoint.X
                         minY = tmpExts.MinPoint.Y
@@ -668,10 +668,6 @@ Module vallatro_seperate
         Else
             SortBoardsByZ()
         End If
-        Dim msg As String = "N=" & Boards
-        For i As Integer = 0 To Boards - 1
-            msg = msg & vbCrLf & BoardXY(i).ToString
-        Next
         '======================================================
         '   以上 为了保证正确的顺序 BoardXY(i)  ，处理时又太，i值很大程度上影响图号。
         '======================================================
@@ -904,14 +900,14 @@ Module vallatro_seperate
                 ent = tm.GetObject(idarray(k), OpenMode.ForRead, True)
                 outExt = ent.Bounds.GetValueOrDefault()
                 Dim AflastB(maxBox) As Boolean
-                Dim flgbgnt As Boolean = False
+                Dim tookOverGroup As Boolean = False
                 For i = 0 To boardNumber
                     ' An entity that encloses a group box takes over the first such group. Later
                     ' groups it also encloses are flagged unused, which merges them.
                     If AbhB(outExt, yBoxFlag(i).acExts) Then
-                        If flgbgnt = False Then
+                        If tookOverGroup = False Then
                             yBoxFlag(i).acExts.Set(outExt.MinPoint, outExt.MaxPoint)
-                            flgbgnt = True
+                            tookOverGroup = True
                         Else
                             yBoxFlag(i).flagNoUse = True
                         End If
@@ -991,12 +987,12 @@ Module vallatro_seperate
                 ent = tm.GetObject(oIdCollection(k), OpenMode.ForRead, True)
                 outExt = ent.Bounds.GetValueOrDefault()
                 Dim AflastB(maxBox) As Boolean
-                Dim flgbgnt As Boolean = False
+                Dim tookOverGroup As Boolean = False
                 For i = 0 To boardNumber
                     If AbhB(outExt, yBoxFlag(i).acExts) Then
-                        If flgbgnt = False Then
+                        If tookOverGroup = False Then
                             yBoxFlag(i).acExts.Set(outExt.MinPoint, outExt.MaxPoint)
-                            flgbgnt = True
+                            tookOverGroup = True
                         Else
                             yBoxFlag(i).flagNoUse = True
                         End If
@@ -1053,14 +1049,13 @@ Module vallatro_seperate
         '获得当前视口
         Using myT
             Dim viewTableRecord As ViewportTableRecord = myT.GetObject(acDoc.Editor.CurrentViewportObjectId, OpenMode.ForWrite)
-            Dim tmp As Double
-            tmp = viewTableRecord.Height
+            Dim height As Double = viewTableRecord.Height
             Dim width As Double = viewTableRecord.Width
             Dim cntpnt2d As Point2d = viewTableRecord.CenterPoint
             ' Example: centre (500,300) with width 1000 and height 600 gives corners (0,0) and
             ' (1000,600).
-            minpnt2d = New Point2d(cntpnt2d.X - (width / 2), cntpnt2d.Y - (tmp / 2))
-            maxpnt2d = New Point2d(cntpnt2d.X + (width / 2), cntpnt2d.Y + (tmp / 2))
+            minpnt2d = New Point2d(cntpnt2d.X - (width / 2), cntpnt2d.Y - (height / 2))
+            maxpnt2d = New Point2d(cntpnt2d.X + (width / 2), cntpnt2d.Y + (height / 2))
             myT.Commit()
         End Using
         Dim VallatroPlotSet As New ObjectIdCollection

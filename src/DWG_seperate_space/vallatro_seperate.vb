@@ -78,8 +78,7 @@ Partial Module vallatro_seperate
         Dim fname As String = db.Filename
         ' DWGTITLED is 0 for a drawing never saved, which has no real file name, so a fixed
         ' placeholder name is returned.
-        Dim x = acApp.GetSystemVariable("DWGTITLED")
-        If Convert.ToInt16(x) = 0 Then
+        If Convert.ToInt16(acApp.GetSystemVariable("DWGTITLED")) = 0 Then
             AskDwgNameWithSubPath = "未命名"
         Else
             ' Len(fname) - InStrRev gives the length of the file-name part, and InStr - 1 the
@@ -105,8 +104,7 @@ Partial Module vallatro_seperate
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim fname As String = db.Filename
-        Dim x = acApp.GetSystemVariable("DWGTITLED")
-        If Convert.ToInt16(x) = 0 Then
+        If Convert.ToInt16(acApp.GetSystemVariable("DWGTITLED")) = 0 Then
             AskDwgNameWithNoPath = "未命名"
         Else
             AskDwgNameWithNoPath = System.IO.Path.GetFileNameWithoutExtension(fname)
@@ -428,13 +426,7 @@ Partial Module vallatro_seperate
             Dim i As Integer
             For i = 1 To Boards
 
-                Dim BoardN As Extents3d = BoardXY(i - 1)
-
-                Dim aBox As Extents3d = New Extents3d(minP, maxP)
-
-                Dim Abdb As Boolean
-                Abdb = vallatro_seperate.AbhB(BoardN, aBox)
-                If Abdb = True Then
+                If vallatro_seperate.AbhB(BoardXY(i - 1), New Extents3d(minP, maxP)) Then
 
                     CrossWindow = False
                     Exit Function
@@ -476,13 +468,7 @@ Partial Module vallatro_seperate
             Dim i As Integer
             For i = 1 To Boards
 
-                Dim BoardN As Extents3d = BoardXY(i - 1)
-
-                Dim aBox As Extents3d = New Extents3d(minP, maxP)
-
-                Dim Abdb As Boolean
-                Abdb = vallatro_seperate.AbhB(BoardN, aBox)
-                If Abdb = True Then
+                If vallatro_seperate.AbhB(BoardXY(i - 1), New Extents3d(minP, maxP)) Then
 
                     Window = False
                     Exit Function
@@ -550,26 +536,22 @@ Partial Module vallatro_seperate
             For w As Integer = 0 To 29
                 Dim p1 As Point3d = New Point3d(minP.X + h * wi / 30 + wi / 30, minP.Y + w * he / 30, 0)
                 Dim p2 As Point3d = New Point3d(p1.X, p1.Y + he / 30, 0)
-                Dim bdCW As Boolean
-                bdCW = CrossWindow(p1, p2, outE)
-                If bdCW Then
+                If CrossWindow(p1, p2, outE) Then
                     ' When the union is more than twice as long one way as the other, the probe
                     ' moves left by a fifth of that union's width and is retried. Only the retry's
                     ' box is recorded.
                     If boxSharp(outE) = False Then
 
-                        Dim W1, W2, W3 As Double
+                        Dim W1 As Double
                         W1 = outE.MaxPoint.X - outE.MinPoint.X
                         p1 = New Point3d(minP.X + h * wi / 30 + wi / 30 - W1 / 5, minP.Y + w * he / 30, 0)
                         p2 = New Point3d(p1.X, p1.Y + he / 30, 0)
-                        Dim bdCW0 = CrossWindow(p1, p2, outE)
-                        If bdCW0 Then
+                        If CrossWindow(p1, p2, outE) Then
                             RecBoard(outE)
 
                         End If
                     Else
                         RecBoard(outE)
-                        Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
                     End If
 
                 End If
@@ -720,10 +702,6 @@ Partial Module vallatro_seperate
         Else
             SortBoardsByZ()
         End If
-        Dim info1 As String = "N=" & Boards
-        For i As Integer = 0 To Boards - 1
-            info1 = info1 & vbCrLf & BoardXY(i).ToString
-        Next
 
         If Boards = 0 Then
 
@@ -790,14 +768,10 @@ Partial Module vallatro_seperate
             ' to the box's top-right corner.
             If bdIsNotIn Then
                 For i = 1 To Boards
-                    Dim bdAbhB As Boolean
-                    bdAbhB = AbhB(aBox, BoardXY(i - 1))
-                    If bdAbhB Then
-                        Dim outE As Extents3d
+                    If AbhB(aBox, BoardXY(i - 1)) Then
                         Dim minP As Point3d = New Point3d(aBox.MinPoint.X, BoardXY(i - 1).MaxPoint.Y, 0)
 
-                        Dim bdCrs As Boolean
-                        bdCrs = Window(minP, aBox.MaxPoint, aBox)
+                        Window(minP, aBox.MaxPoint, aBox)
                     End If
                 Next
                 ' Tested again because the Window call may have changed aBox.
@@ -831,9 +805,7 @@ Partial Module vallatro_seperate
             ' the count is kept. Only a box enclosing none is appended.
             If bdIsNotIn Then
                 For i = 0 To Boards - 1
-                    Dim bdAbhB As Boolean
-                    bdAbhB = vallatro_seperate.AbhB(aBox, BoardXY(i))
-                    If bdAbhB Then
+                    If vallatro_seperate.AbhB(aBox, BoardXY(i)) Then
                         BoardXY(i) = aBox
                         DrawTmpSquar(aBox)
                         Exit Sub
@@ -891,40 +863,40 @@ Partial Module vallatro_seperate
     Public Function AjcB(aBox As Extents3d, bBox As Extents3d) As Boolean
         Err.Clear()
         On Error Resume Next
-        Dim bdTmp1 As Boolean
-        Dim bdTmp2 As Boolean
+        Dim haSbig As Boolean
+        Dim haSsmall As Boolean
 
-        ' bdTmp1 is set when the boxes differ on at least one edge.
+        ' haSbig is set when the boxes differ on at least one edge.
         If aBox.MinPoint.X < bBox.MinPoint.X Or aBox.MinPoint.Y < bBox.MinPoint.Y Or aBox.MaxPoint.X > bBox.MaxPoint.X Or aBox.MaxPoint.Y > bBox.MaxPoint.Y Then
-            bdTmp1 = True
+            haSbig = True
         Else
             If aBox.MinPoint.X > bBox.MinPoint.X Or aBox.MinPoint.Y > bBox.MinPoint.Y Or aBox.MaxPoint.X < bBox.MaxPoint.X Or aBox.MaxPoint.Y < bBox.MaxPoint.Y Then
 
 
-                bdTmp1 = True
+                haSbig = True
             End If
         End If
 
-        ' bdTmp2 is set when a corner of aBox lies strictly inside bBox. The four tests check the
+        ' haSsmall is set when a corner of aBox lies strictly inside bBox. The four tests check the
         ' corners min, (minX, maxY), max and (maxX, minY).
         If aBox.MinPoint.X > bBox.MinPoint.X And aBox.MinPoint.Y > bBox.MinPoint.Y And aBox.MinPoint.X < bBox.MaxPoint.X And aBox.MinPoint.Y < bBox.MaxPoint.Y Then
-            bdTmp2 = True
+            haSsmall = True
         Else
             If aBox.MinPoint.X > bBox.MinPoint.X And aBox.MaxPoint.Y > bBox.MinPoint.Y And aBox.MinPoint.X < bBox.MaxPoint.X And aBox.MaxPoint.Y < bBox.MaxPoint.Y Then
-                bdTmp2 = True
+                haSsmall = True
             Else
                 If aBox.MaxPoint.X > bBox.MinPoint.X And aBox.MaxPoint.Y > bBox.MinPoint.Y And aBox.MaxPoint.X < bBox.MaxPoint.X And aBox.MaxPoint.Y < bBox.MaxPoint.Y Then
-                    bdTmp2 = True
+                    haSsmall = True
                 Else
                     If aBox.MaxPoint.X > bBox.MinPoint.X And aBox.MinPoint.Y > bBox.MinPoint.Y And aBox.MaxPoint.X < bBox.MaxPoint.X And aBox.MinPoint.Y < bBox.MaxPoint.Y Then
-                        bdTmp2 = True
+                        haSsmall = True
                     End If
                 End If
             End If
 
         End If
         ' Otherwise the result keeps the Boolean default, False.
-        If bdTmp1 And bdTmp2 Then
+        If haSbig And haSsmall Then
             AjcB = True
         End If
     End Function
@@ -974,39 +946,39 @@ Partial Module vallatro_seperate
             Using acTrans As Transaction = acTransMan.StartTransaction()
                 acEnt = acTransMan.GetObject(idarray(e), OpenMode.ForRead, True)
                 b = acEnt.Bounds.GetValueOrDefault()
-                Dim IntersectFlag(n1) As Boolean
-                Dim bolTmp2 As Boolean
-                bolTmp2 = False
+                Dim ApartFlag(n1) As Boolean
+                Dim tookOverGroup As Boolean
+                tookOverGroup = False
                 ' A new box that encloses recorded boxes replaces the first of them and flags the
                 ' rest as unused. Otherwise, AflB records for each box whether the two are apart.
                 For i As Integer = 0 To i1
                     If vallatro_seperate.AbhB(b, BoardXY1(i).acExts) Then
-                        If bolTmp2 = False Then
+                        If tookOverGroup = False Then
 
 
                             BoardXY1(i).acExts.Set(b.MinPoint, b.MaxPoint)
-                            bolTmp2 = True
+                            tookOverGroup = True
                         Else
                             BoardXY1(i).flagNoUse = True
                         End If
                     Else
                         If vallatro_seperate.AflB(b, BoardXY1(i).acExts) Then
-                            IntersectFlag(i) = True
+                            ApartFlag(i) = True
                         End If
                     End If
                 Next
 
-                Dim bolTmp1 As Boolean
-                bolTmp1 = True
+                Dim apartFromAll As Boolean
+                apartFromAll = True
                 For i As Integer = 0 To i1
 
                     ' The box is appended only when it is apart from every recorded box. Any
-                    ' overlap or enclosure leaves bolTmp1 False.
-                    bolTmp1 = bolTmp1 And IntersectFlag(i)
+                    ' overlap or enclosure leaves apartFromAll False.
+                    apartFromAll = apartFromAll And ApartFlag(i)
                 Next
-                If bolTmp1 Then
+                If apartFromAll Then
                     i1 = i1 + 1
-                    ' The list grows in steps of 50. IntersectFlag is sized anew for each entity,
+                    ' The list grows in steps of 50. ApartFlag is sized anew for each entity,
                     ' so it follows n1.
                     If i1 > n1 Then
                         n1 = n1 + 50
@@ -1067,33 +1039,33 @@ Partial Module vallatro_seperate
                 acEnt = acTransMan.GetObject(oIdCollection(e), OpenMode.ForRead, True)
                 b = acEnt.Bounds.GetValueOrDefault()
 
-                Dim IntersectFlag(n1) As Boolean
-                Dim bolTmp2 As Boolean
-                bolTmp2 = False
+                Dim ApartFlag(n1) As Boolean
+                Dim tookOverGroup As Boolean
+                tookOverGroup = False
                 For i = 0 To i1
                     If vallatro_seperate.AbhB(b, BoardXY1(i).acExts) Then
-                        If bolTmp2 = False Then
+                        If tookOverGroup = False Then
 
 
                             BoardXY1(i).acExts.Set(b.MinPoint, b.MaxPoint)
-                            bolTmp2 = True
+                            tookOverGroup = True
                         Else
                             BoardXY1(i).flagNoUse = True
                         End If
                     Else
                         If vallatro_seperate.AflB(b, BoardXY1(i).acExts) Then
-                            IntersectFlag(i) = True
+                            ApartFlag(i) = True
                         End If
                     End If
                 Next
 
-                Dim bolTmp1 As Boolean
-                bolTmp1 = True
+                Dim apartFromAll As Boolean
+                apartFromAll = True
                 For i = 0 To i1
 
-                    bolTmp1 = bolTmp1 And IntersectFlag(i)
+                    apartFromAll = apartFromAll And ApartFlag(i)
                 Next
-                If bolTmp1 Then
+                If apartFromAll Then
                     i1 = i1 + 1
                     If i1 > n1 Then
                         n1 = n1 + 50
@@ -1135,7 +1107,6 @@ Partial Module vallatro_seperate
         Dim minP, maxP As Point2d
         Dim height, width As Double
         Dim centerP As Point2d
-        Dim bdFrance As Boolean
         Dim oId As ObjectIdCollection
 
         Try
@@ -1157,8 +1128,7 @@ Partial Module vallatro_seperate
         oId = New ObjectIdCollection
         ' Frames are sought only when FrenceWindow returns True. The collection it fills is passed
         ' to FindBoardsFromSS, which overwrites BoardXY and Boards.
-        bdFrance = FrenceWindow(oId)
-        If bdFrance Then
+        If FrenceWindow(oId) Then
 
             FindBoardsFromSS(oId)
         End If
@@ -1229,9 +1199,8 @@ Partial Module vallatro_seperate
         On Error Resume Next
 
 
-        Dim id As String = "BlockNames"
         Dim str As String
-        str = readRegStr(id)
+        str = readRegStr("BlockNames")
         If str = "" Then
             ReadBlockNames = False
             Exit Function
@@ -1241,9 +1210,7 @@ Partial Module vallatro_seperate
         ' Values are separated by |, and empty pieces are skipped. Names are appended, so
         ' BlockNames keeps its earlier entries.
         strArray = Split(str, "|")
-        Dim myVar As Integer
-        myVar = 0
-        For i As Integer = myVar To UBound(strArray)
+        For i As Integer = 0 To UBound(strArray)
             tmpstr = strArray(i)
             If tmpstr <> "" Then
                 BlockNames.Add(tmpstr)
