@@ -42,7 +42,7 @@ Partial Module vallatro_seperate
     ''' </summary>
     Public oIdC_MarkSquar As New ObjectIdCollection
     Public Sub eraseMarkSquar()
-        dim acE As entity
+        Dim acE As Entity
         
         ' While a job runs (IsDoing), the marks are left in place.
         If IsDoing Then
@@ -61,11 +61,11 @@ Partial Module vallatro_seperate
                      acE = tm.GetObject(oIdC_MarkSquar(i), OpenMode.ForWrite, False)
                      acE.Erase(True)
                      trans.Commit()
-                   end using
+                   End Using
                     
                 Next
             ' The id list is emptied so the next run starts with no marks recorded.
-            oIdC_MarkSquar.Clear	
+            oIdC_MarkSquar.Clear()
         End If
     End Sub
 
