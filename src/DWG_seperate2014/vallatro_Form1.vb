@@ -748,7 +748,6 @@ L0:
             Me.BtStop.Height = Me.Start.Height
             Me.BtStop.Visible = True
 
-            Dim activeDoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
 
             Dim j As Integer
             Dim SubDir As String
@@ -1027,14 +1026,12 @@ L0:
     Private Function LayoutList() As StringCollection
         Dim doc As Document
         Dim db As Database
-        Dim ed As Editor
         Dim assoc As System.Collections.Generic.SortedDictionary(Of Integer, String) = _
             New System.Collections.Generic.SortedDictionary(Of Integer, String)
         Dim result As StringCollection = New StringCollection()
 
         doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         db = doc.Database
-        ed = doc.Editor
 
         Using trans As Transaction = db.TransactionManager.StartTransaction
 

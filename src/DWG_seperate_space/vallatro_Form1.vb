@@ -573,7 +573,6 @@ Public Class vallatro_Form1
             BtStop.Left = Start.Left
             BtStop.Height = Start.Height
             BtStop.Visible = True
-            Dim curDoc As Document = AcadBase.ApplicationServices.Application.DocumentManager.MdiActiveDocument
             Dim filename As String
             Dim DestDir_tt As String
             ' RowCount includes the grid's empty new row at the end. Its blank file name is
@@ -799,7 +798,6 @@ Public Class vallatro_Form1
     Private Function LayoutList() As Specialized.StringCollection
         Dim curdoc As Document = AcadBase.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = curdoc.Database
-        Dim ed As Editor = curdoc.Editor
         Dim oSortedLayouts = New SortedDictionary(Of Integer, String)
         Dim oLayouts As New Specialized.StringCollection
         Using tr As Transaction = db.TransactionManager.StartTransaction
